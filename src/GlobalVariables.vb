@@ -31,7 +31,7 @@ Module GlobalVariables
     Public ReadOnly softPrice As Integer = 600 '软件价格
     Public ReadOnly softMonthPrice As Integer = 100 '软件月价格
     Public apiKey As String = "YOUR_DEEPSEEK_API_KEY"
-    Public apiUrl As String = "https://api.deepseek.com/v1/chat/completions"
+    Public apiUrl As String = GetSetting("MyApp", "bin", "apiUrl", "https://api.deepseek.com/v1/chat/completions")
     Public QuareraAPIkey As String  '序列号，需要购买。
     Public temperature As Double = 0.2 '0到2变化，0多答出现几率：50 0.3， 60 0.2,70 0.1值越小精确度越高，越大越发散
     Public contextCount As Integer = 0 '小于等于此数（文本超过3600字时，0发送全文，大于0，则分段发送）

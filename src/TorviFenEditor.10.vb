@@ -71,8 +71,8 @@ Partial Public Class TorviFenEditor
             ' 禁止重复按按钮
             btnDeepSeek1.Enabled = False
             ' 判断 EndOfDocument 的次数是否已经超过一次
-            If endOfDocumentCount < 1 Then
-                SendToAI(rtbNote1.Text.Trim())
+            If endOfDocumentCount <= 1 Then
+                SendToAI(rtbSentence1.Text.Trim())
 
             Else
                 ' 如果EndOfDocument 已经超过一次，允许返回上一段
@@ -285,11 +285,11 @@ NextItem:
             wordApp.Selection.HomeKey(6) ' wdStory
             wordApp.Selection.Collapse() ' wdCollapseStart
 
-            HtmReport(FirstLine, LogItems) '生成报告
-            WriteLog()
             ' 生成新文件名
             originalDir = System.IO.Path.GetDirectoryName(currentDoc.FullName)
             originalName = System.IO.Path.GetFileName(currentDoc.FullName)
+            HtmReport(FirstLine, LogItems) '生成报告
+            WriteLog()
             newFileName = "AI修改：" & originalName
             newFullPath = Path.Combine(originalDir, newFileName)
 

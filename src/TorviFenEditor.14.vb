@@ -8,10 +8,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class TorviFenEditor
     Inherits Form
 
-    <DllImport("user32.dll", EntryPoint:="SetWindowPos", SetLastError:=True)>
-    Private Shared Function SetWindowPos(ByVal hWnd As IntPtr, ByVal hWndInsertAfter As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As Integer) As Boolean
-    End Function
-
     Public Sub HighlightReplaced()
         Dim app = Nothing
 
@@ -273,7 +269,7 @@ Partial Public Class TorviFenEditor
         InitializeSettings()
 
 
-        ' A missing value returns "0", which changeRole maps to CN.
+        ' A missing value returns "0", which changeRole maps to Chinese.
         Dim cr = GetSetting("MyApp", "bin", "CurrentRole", 0)
         Call changeRole(cr)
         SetWebBrowserFeatures(11001)
@@ -303,6 +299,8 @@ Partial Public Class TorviFenEditor
         End If
 
         lblProgress.Text = "已用次数：" & TAEN
+        ckbMinToMax.Checked = My.Settings.IsMinForm
+        If ckbMinToMax.Checked Then MinForm()
         CheckUpdateAsync()
         TestDeepSeekApiOnStartup()
     End Sub
@@ -388,16 +386,16 @@ Partial Public Class TorviFenEditor
 
     Private Sub changeRole(RoleStr As String)
         Select Case RoleStr
-            Case "EN"
+            Case "English"
                 lblRoleToggle.Text = "英"
             Case "SSCI"
                 lblRoleToggle.Text = "社"
-            Case "CN"
+            Case "Chinese"
                 lblRoleToggle.Text = "中"
             Case "Proof"
                 lblRoleToggle.Text = "校"
             Case Else
-                RoleStr = "CN"
+                RoleStr = "Chinese"
                 lblRoleToggle.Text = "中"
         End Select
 

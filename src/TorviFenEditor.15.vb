@@ -61,8 +61,8 @@ Partial Public Class TorviFenEditor
             ' again on the next tick. Only success stops the timer.
             Try
                 Call collectDocx()
-                DocIsOpen = True
-                Timer1.Enabled = False  ' 打开成功，停止定时器
+                DocIsOpen = currentDoc IsNot Nothing
+                Timer1.Enabled = Not DocIsOpen  ' 打开成功，停止定时器
             Catch
                 DocIsOpen = False
             End Try

@@ -46,7 +46,7 @@ Partial Public Class TorviFenEditor
                 ' "10条" is first swapped for a NUL marker so the "20条" replacement cannot hit text
                 ' that was just inserted. Example: with answerCount 20, replacing "10条" directly
                 ' would produce "20条", which the next step would turn into "40条".
-                Dim prompt As String = GlobalVariables.systemPrompt.Replace("10条", vbNullChar).Replace("20条", String.Format("{0}条", answerCount * 2)).Replace(vbNullChar, String.Format("{0}条", answerCount))
+                Dim prompt As String = If(Me.Prompt, GlobalVariables.systemPrompt).Replace("10条", vbNullChar).Replace("20条", String.Format("{0}条", answerCount * 2)).Replace(vbNullChar, String.Format("{0}条", answerCount))
 
                 ' This setting is process-wide and applies to every later connection, not only
                 ' this one.

@@ -183,7 +183,7 @@ Partial Public Class TorviFenEditor
                                     isProofed = False ' 校对完成后，标记为未校对
                                     ExtractEdits2() ' 更新AI提出的编辑意见
                                     Thread.Sleep(50)
-                                    revise()
+                                    ApplyEdits()
                                     Thread.Sleep(200)
                                     proofEdits()
                                 End If

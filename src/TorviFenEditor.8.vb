@@ -115,7 +115,7 @@ Partial Public Class TorviFenEditor
         StartBatchConcurrentSend("")
     End Sub
 
-    Private Sub LoadRtbSegmentsToArray()
+    Private Sub LoadRtbSegmentsToArray(Optional content As String = Nothing)
         On Error Resume Next
         ' All segment, edit and end-of-document state is reset on each call, so the split always
         ' starts from the current text box.
@@ -124,7 +124,7 @@ Partial Public Class TorviFenEditor
         endOfDocumentCount = 0
         isEndofDoc = False
 
-        Dim content As String = rtbNote1.Text.Trim()
+        content = If(content, rtbNote1.Text).Trim()
         rtbNote1.Visible = False
         If String.IsNullOrWhiteSpace(content) Then
             UpdateStatus("⚠️ 请先在文本框中粘贴内容", "Orange")

@@ -74,7 +74,7 @@ Partial Public Class TorviFenEditor
     Friend WithEvents TimerNotifyFlash As System.Windows.Forms.Timer
 
     Dim msgShown As Boolean
-    Private messagesHistory As List(Of Dictionary(Of String, String))
+    Private messagesHistory As New List(Of Dictionary(Of String, String))
 
     Public app As Word.Application
     Dim logFilePath As String
@@ -168,7 +168,7 @@ Partial Public Class TorviFenEditor
 
     Private currentBatchSize As Integer
 
-    Private SegmentsList As List(Of DocumentSegment)
+    Private SegmentsList As New List(Of DocumentSegment)
     Private currentSendIndex As Integer
 
     Dim wpsApp As Object
@@ -225,11 +225,15 @@ Partial Public Class TorviFenEditor
     ''' ReadOnly fixes only the reference after construction. The dictionary, its lists and the char
     ''' arrays stay mutable.
     ''' </summary>
-    Private ReadOnly CNTheme As ThemeColor
-    Private ReadOnly ENTheme As ThemeColor
-    Private ReadOnly SSCITheme As ThemeColor
-    Private ReadOnly ProofTheme As ThemeColor
-    Private ReadOnly chemicalRules As Dictionary(Of String, List(Of Tuple(Of Integer, Integer, String)))
+    Private ReadOnly CNTheme As New ThemeColor With {.FormBack = System.Drawing.Color.CornflowerBlue, .PanelBack = System.Drawing.Color.LightSteelBlue, .ForeColor = System.Drawing.Color.Black}
+    Private ReadOnly ENTheme As New ThemeColor With {.FormBack = System.Drawing.Color.SteelBlue, .PanelBack = System.Drawing.Color.LightBlue, .ForeColor = System.Drawing.Color.Navy}
+    Private ReadOnly SSCITheme As New ThemeColor With {.FormBack = System.Drawing.Color.DarkSeaGreen, .PanelBack = System.Drawing.Color.Honeydew, .ForeColor = System.Drawing.Color.DarkGreen}
+    Private ReadOnly ProofTheme As New ThemeColor With {.FormBack = System.Drawing.Color.Peru, .PanelBack = System.Drawing.Color.Wheat, .ForeColor = System.Drawing.Color.SaddleBrown}
+    Private ReadOnly chemicalRules As New Dictionary(Of String, List(Of Tuple(Of Integer, Integer, String))) From {
+        {"CO2", New List(Of Tuple(Of Integer, Integer, String)) From {Tuple.Create(2, 1, "sub")}},
+        {"H2O", New List(Of Tuple(Of Integer, Integer, String)) From {Tuple.Create(1, 1, "sub")}},
+        {"Fe3+", New List(Of Tuple(Of Integer, Integer, String)) From {Tuple.Create(2, 2, "super")}},
+        {"SO42-", New List(Of Tuple(Of Integer, Integer, String)) From {Tuple.Create(2, 1, "sub"), Tuple.Create(3, 2, "super")}}}
     Private ReadOnly chineseEndChars As Char()
     Private ReadOnly englishEndChars As Char()
     Private ReadOnly extraEndChars As Char()
@@ -241,8 +245,8 @@ Partial Public Class TorviFenEditor
     ''' Keys are control instances compared by reference, so a control replaced by a new instance
     ''' has no recorded bounds or font.
     ''' </summary>
-    Private originalControlsInfoDict As Dictionary(Of System.Windows.Forms.Control, System.Drawing.Rectangle)
-    Private originalFontsInfoDict As Dictionary(Of System.Windows.Forms.Control, System.Drawing.Font)
+    Private originalControlsInfoDict As New Dictionary(Of System.Windows.Forms.Control, System.Drawing.Rectangle)
+    Private originalFontsInfoDict As New Dictionary(Of System.Windows.Forms.Control, System.Drawing.Font)
     Private updateVersion As String
     Private updateDownloadUrl As String
 End Class
