@@ -267,6 +267,8 @@ Partial Public Class TorviFenEditor
         End If
         collectDocx()
         InitializeSettings()
+        InitializeLogFile()
+        Initialize_declined_LogFile()
 
 
         ' A missing value returns "0", which changeRole maps to Chinese.

@@ -22,10 +22,11 @@ Module Harness
     Private Const All As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
 
     Sub Main(args As String())
-        If args.Length = 0 Then RunAll() Else RunChild(args(0), CInt(args(1)))
+        ' No arguments runs every test, test names run those, a name and a phase is one child.
+        If args.Length = 2 AndAlso IsNumeric(args(1)) Then RunChild(args(0), CInt(args(1))) Else RunAll(args)
     End Sub
 
-    Private Sub RunAll()
+    Private Sub RunAll(only As String())
         Dim binDir As String = AppDomain.CurrentDomain.BaseDirectory
         Dim root As String = binDir
         While Not File.Exists(Path.Combine(root, "stubs", "Word", "sample.txt"))
@@ -36,7 +37,7 @@ Module Harness
         Dim standIn = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(binDir, "DeepSeekStandIn.exe")}"" {port} ""{requestLog}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         standIn.StandardOutput.ReadLine()
         Dim passed As Integer = 0, failed As Integer = 0
-        For Each t In Tests.Cases
+        For Each t In Tests.Cases.Where(Function(c) only.Length = 0 OrElse only.Contains(c.Name))
             Dim home As String = Path.Combine(Path.GetTempPath(), "belberia-test-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(home)
             File.Copy(Path.Combine(root, "stubs", "Word", "sample.txt"), Path.Combine(home, "论文.txt"))
@@ -99,6 +100,7 @@ Module Harness
         Catch ex As Exception
             Console.WriteLine($"  {t.Name}/{phase}: {ex.Message}")
             Console.WriteLine("  messages: " & String.Join(" | ", Messages))
+            If File.Exists(DocPath & ".live.txt") Then Console.WriteLine("  paper: " & Live())
             Environment.Exit(1)
         End Try
     End Sub
@@ -141,8 +143,11 @@ Module Harness
         Click(C(name))
     End Sub
 
+    ' A field of the main form; a WithEvents field is read through its property.
     Public Function Fld(name As String) As Object
-        Return GetType(TorviFenEditor).GetField(name, All).GetValue(Form)
+        Dim field = GetType(TorviFenEditor).GetField(name, All)
+        If field Is Nothing Then Return GetType(TorviFenEditor).GetProperty(name, All).GetValue(Form)
+        Return field.GetValue(Form)
     End Function
 
     Public Sub SetFld(name As String, value As Object)
