@@ -19,6 +19,8 @@ End Class
 Module Harness
     Public ReadOnly Messages As New List(Of String)
     Public Form As TorviFenEditor
+    ''' <summary>The path a save dialog is answered with; Nothing cancels it.</summary>
+    Public SaveAs As String
     Private Const All As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
 
     Sub Main(args As String())
@@ -105,9 +107,15 @@ Module Harness
         End Try
     End Sub
 
-    ''' <summary>Answers every open message box with its default button and keeps its text.</summary>
+    ''' <summary>Answers every open message box with its default button and keeps its text, and a save dialog with SaveAs.</summary>
     Private Sub AnswerBoxes(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If f.GetType().Name = "DialogForm" AndAlso f.Visible AndAlso f.Text = "Save As" Then
+                Dim buttons = f.Controls.OfType(Of Button)()
+                If SaveAs Is Nothing Then buttons.First(Function(b) b.Text = "Cancel").PerformClick() : Continue For
+                f.Controls.OfType(Of ComboBox)().First(Function(b) b.DropDownStyle = ComboBoxStyle.DropDown).Text = SaveAs
+                buttons.First(Function(b) b.Text = "Save").PerformClick()
+            End If
             If f.GetType().Name <> "MessageBoxForm" OrElse Not f.Visible Then Continue For
             Messages.Add(CStr(f.GetType().GetField("msgbox_text", All).GetValue(f)))
             f.DialogResult = DialogResult.OK

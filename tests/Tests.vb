@@ -26,8 +26,10 @@ Module Tests
         New TestCase With {.Name = "revise-all", .Body = AddressOf ReviseWholeDocument},
         New TestCase With {.Name = "clear", .Body = AddressOf ClearHighlightsAndComments},
         New TestCase With {.Name = "note-click", .Body = AddressOf NoteLineIsTakenUp},
+        New TestCase With {.Name = "save-page", .Body = AddressOf PreviewPageIsSavedAsPng},
         New TestCase With {.Name = "wait-doc", .WithDocument = False, .Body = AddressOf WaitsForADocument},
         New TestCase With {.Name = "progress", .Body = AddressOf BatchProgressIsShown},
+        New TestCase With {.Name = "update-notice", .Body = AddressOf UpdateNotice},
         New TestCase With {.Name = "trial-exhausted", .Body = AddressOf ExhaustedTrialStopsTheReview},
         New TestCase With {.Name = "parse-rules", .Body = AddressOf ReplyParsingRules}
     }
@@ -220,6 +222,7 @@ Module Tests
         Check(Edits().Any(Function(e) e("findText").Contains("粘度") AndAlso e("replacedText").Contains("『黏度』")), "粘度 found")
         Check(Edits().Any(Function(e) e("findText").Contains("分子量") AndAlso e("suggest") = "需核"), "分子量 found, to be checked")
         Check(C("rtbNote1").Text.Contains("【") AndAlso C("rtbNote1").Text.Contains("亟须"), "note box lists the edits")
+        Check(CObj(C("web1")).PlainText.Contains("原文：" & Edits()(0)("findText")), "first edit previewed")
         Dim paper As String = Live()
         Check(paper.Contains("『黏度』") AndAlso paper.Contains("【批注】"), "edits applied with comments: " & paper)
     End Function
@@ -362,6 +365,22 @@ Module Tests
         Check(Live().Contains("『溶液PH值需控制』"), "and found in the paper")
     End Function
 
+    ' J16: the preview page of the edit shown is saved as a PNG.
+    Private Async Function PreviewPageIsSavedAsPng(phase As Integer) As Task
+        LoadReply(Reply)
+        Click("btnNext")
+        Check(CObj(C("web1")).PlainText.Contains("修改：参数及相对分子质量对材"), "preview of the second edit")
+        SaveAs = Path.Combine(Path.GetDirectoryName(DocPath), "preview.png")
+        Click("btnSaveWebPage")
+        Await Until(Function() Status() = "保存成功", 20000, "the PNG")
+        Using png As New Bitmap(SaveAs)
+            Check(png.Size = C("web1").Size, "the page's size")
+            Dim inked As Boolean = Enumerable.Range(0, png.Width).Any(Function(x) Enumerable.Range(0, png.Height).Any(Function(y) png.GetPixel(x, y).GetBrightness() < 0.5))
+            Check(inked, "the page's text is in the picture")
+        End Using
+        Check(C("btnSaveWebPage").Visible AndAlso C("web1").Height = 150, "layout restored")
+    End Function
+
     ' J18: without a document the program waits, and connects once one is open.
     Private Async Function WaitsForADocument(phase As Integer) As Task
         Check(Status() = "等待 Word 或 WPS 加载文档。" OrElse Fld("currentDoc") Is Nothing, "waiting")
@@ -380,6 +399,20 @@ Module Tests
         C("rtb1").Text = "1.【a】→【b】"
         C("rtb2").Text = "1.【a】→【b】"
         Await Until(Function() C("lblProgress").Text = "进度：67%", 8000, "progress: " & C("lblProgress").Text)
+    End Function
+
+    ' J20: the update service is absent, so no notice comes; a notice flashes and then settles, and
+    ' only an http(s) download link is opened.
+    Private Async Function UpdateNotice(phase As Integer) As Task
+        Await Task.Delay(1000)
+        Check(Not C("lblUpdateNotify").Visible, "no notice without the update service")
+        SetFld("updateDownloadUrl", "file:///etc/passwd")
+        Dim flash As Timer = CType(Fld("TimerNotifyFlash"), Timer)
+        flash.Enabled = True
+        Click("lblUpdateNotify")
+        Check(Status() = "下载链接无效" AndAlso flash.Enabled, "a non-web link is refused")
+        Await Until(Function() Not flash.Enabled, 10000, "the flashing to end")
+        Check(C("lblUpdateNotify").BackColor = Color.Transparent, "settled")
     End Function
 
     ' The licence check stays in force: with the trial used up nothing is reviewed.
