@@ -124,7 +124,7 @@ Namespace Global.Microsoft.Office.Interop.Word
             Next
             If Chars.Length = 0 Then Insert(0, vbCr, New CharFormat())
             Comments.Doc = Me
-            WriteLive()
+            Changed()
         End Sub
 
         ''' <summary>A separate story, such as a comment's text, whose changes are written with its owner.</summary>
@@ -197,10 +197,6 @@ Namespace Global.Microsoft.Office.Interop.Word
                 sb.Append(c.Range.Document.Tagged(0, c.Range.Document.Chars.Length).Replace(vbCr, " ").Replace(vbLf, " ")).Append(vbLf)
             Next
             File.WriteAllText(livePath, sb.ToString(), New UTF8Encoding(False))
-        End Sub
-
-        Private Sub WriteLive()
-            Changed()
         End Sub
 
         ''' <summary>The text of [s, e) with the program's own formatting tags.</summary>
