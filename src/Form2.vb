@@ -1,10 +1,9 @@
 Public Class Form2
 
     Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ' "0" is how isAuthoredUser stores no key, so it shows as an empty box.
-        Dim ownKey As String = GetSetting("MyApp", "bin", "TAEdsAPI", "").Trim
-        txtAPI.Text = If(ownKey = "0", "", ownKey)
-        txtSerial.Text = GetSetting("MyApp", "License", "QuareraAPIkey", "")
+        ' isAuthoredUser read both settings at start, and 更新 keeps them current.
+        txtAPI.Text = GlobalVariables.TAEdsAPI
+        txtSerial.Text = GlobalVariables.QuareraAPIkey
     End Sub
 
     Private Sub btnUpdate_Click(sender As Object, e As EventArgs) Handles btnUpdate.Click

@@ -112,6 +112,7 @@ Namespace Global.Microsoft.Office.Interop.Word
         Private ReadOnly owner As Document
         Public Property FullName As String
         Friend App As Application
+        Friend Selection As Selection
         Public Property TrackRevisions As Boolean
         Public ReadOnly Property Comments As New Comments
         Public ReadOnly Property ActiveWindow As New Window
@@ -454,7 +455,7 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         ''' <summary>Makes the application's selection this range.</summary>
         Public Sub [Select]()
-            Selection.ForDocument(doc).SetRange(StartPos, EndPos)
+            doc.Selection.SetRange(StartPos, EndPos)
         End Sub
 
         ''' <summary>Puts the range on the clipboard as RTF and plain text.</summary>
@@ -467,17 +468,12 @@ Namespace Global.Microsoft.Office.Interop.Word
     End Class
 
     Public Class Selection
-        Private Shared ReadOnly all As New Dictionary(Of Document, Selection)
         Private ReadOnly r As Range
 
         Friend Sub New(doc As Document)
             r = New Range(doc, 0, 0)
-            all(doc) = Me
+            doc.Selection = Me
         End Sub
-
-        Friend Shared Function ForDocument(doc As Document) As Selection
-            Return all(doc)
-        End Function
 
         Public ReadOnly Property Range As Range
             Get
