@@ -272,6 +272,8 @@ Public systemPromptProof As String = softName & softVersion & "【书稿校对�
 " & KnowledgeBase_BookProofreading & "
 " & ReferPrompt
 
+Public systemPromptCN As String = systemPrompt
+
     Public Samples As String = ""
 
     Sub New()
@@ -330,6 +332,7 @@ Public systemPromptProof As String = softName & softVersion & "【书稿校对�
         Email_User = GetSetting("MyApp", "bin", "Email_User", "")
         If Affiliation <> "" Then
             systemPrompt = Affiliation & systemPrompt
+            systemPromptCN = Affiliation & systemPromptCN
             systemPromptSCI = Affiliation & systemPromptSCI
             systemPromptSSCI = Affiliation & systemPromptSSCI
             systemPromptProof = Affiliation & systemPromptProof

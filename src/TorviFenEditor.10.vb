@@ -47,6 +47,7 @@ Partial Public Class TorviFenEditor
             If Not (apiN - TAEN > 0) Then
                 Me.Focus()
                 MsgBox("程序预置的开发者在DeepSeek申请的公用API密钥已过期，为了保障您使用deepseek API接口的私密性、稳定性、高效性，请从https://www.deepseek.com  官网右上角【API开放平台】申请您私有的API密钥，填入本程序【设置】菜单中的deepseek API输入框，更新后可继续使用。", MsgBoxStyle.OkOnly, softNameEN & softVersion)
+                setForm2()
                 My.Forms.Form2.Show()
                 Return
             End If
@@ -55,6 +56,7 @@ Partial Public Class TorviFenEditor
             If Not (leftTryN > 0) Then
                 Me.Focus()
                 MsgBox(CommonFunctions.GetDiskSerialNumber("C") & vbCrLf & TAEN & ":程序试用次数已用尽，请从程序【设置】菜单中申请序列号，输入序列号并更新后，可继续使用。", MsgBoxStyle.OkOnly, softNameEN & softVersion)
+                setForm2()
                 My.Forms.Form2.Show()
                 Return
             End If

@@ -159,6 +159,7 @@ Partial Public Class TorviFenEditor
             If leftTryN <= 0 Then
                 Me.Focus()
                 MsgBox(GetDiskSerialNumber("C") & vbCrLf & TAEN & ":程序试用次数已用尽，请从程序【设置】菜单中申请序列号，输入序列号并更新后，可继续使用。", MsgBoxStyle.OkOnly, softNameEN + softVersion)
+                setForm2()
                 Form2.Show()
                 Exit Sub
             End If
@@ -425,6 +426,7 @@ Partial Public Class TorviFenEditor
     End Sub
 
     Private Sub lblSetting_Click(sender As Object, e As EventArgs) Handles lblSetting.Click
+        setForm2()
         Form2.Show()
     End Sub
 End Class

@@ -180,6 +180,7 @@ Partial Public Class TorviFenEditor
             ' The trial check uses < 0, so a leftTryN of exactly 0 still allows a check.
             ' btnStart_Click applies the same rule.
             MsgBox("试用次数已用完，请获取正式版")
+            setForm2()
             Form2.Show()
             Exit Sub
         End If
@@ -255,6 +256,7 @@ Partial Public Class TorviFenEditor
     Private Sub btnStart_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         If GlobalVariables.isAuthored = False And GlobalVariables.leftTryN < 0 Then
             MsgBox("试用次数已用完，请获取正式版")
+            setForm2()
             Form2.Show()
             Exit Sub
         End If

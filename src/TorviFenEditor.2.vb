@@ -11,6 +11,7 @@ Partial Public Class TorviFenEditor
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(TorviFenEditor))
         Me.rtbSentence1 = New System.Windows.Forms.RichTextBox()
         Me.rtbReplace1 = New System.Windows.Forms.RichTextBox()
+        Me.btnReplace = New System.Windows.Forms.Button()
         Me.rtbNote1 = New System.Windows.Forms.RichTextBox()
         Me.rtbAImsgs = New System.Windows.Forms.RichTextBox()
         Me.Panel1 = New System.Windows.Forms.Panel()
@@ -79,6 +80,16 @@ Partial Public Class TorviFenEditor
         '
         resources.ApplyResources(Me.rtbReplace1, "rtbReplace1")
         Me.rtbReplace1.Name = "rtbReplace1"
+        '
+        'btnReplace
+        '
+        Me.btnReplace.BackColor = System.Drawing.Color.White
+        Me.btnReplace.FlatAppearance.BorderColor = System.Drawing.Color.CornflowerBlue
+        Me.btnReplace.FlatAppearance.MouseDownBackColor = System.Drawing.Color.LightBlue
+        resources.ApplyResources(Me.btnReplace, "btnReplace")
+        Me.btnReplace.ForeColor = System.Drawing.Color.Black
+        Me.btnReplace.Name = "btnReplace"
+        Me.btnReplace.UseVisualStyleBackColor = False
         '
         'rtbNote1
         '
@@ -516,6 +527,7 @@ Partial Public Class TorviFenEditor
         Me.Controls.Add(Me.Panel1)
         Me.Controls.Add(Me.SegmentInputBox1)
         Me.Controls.Add(Me.rtbSentence1)
+        Me.Controls.Add(Me.btnReplace)
         Me.Controls.Add(Me.rtbReplace1)
         Me.Controls.Add(Me.WebTime)
         Me.Controls.Add(Me.Label1)

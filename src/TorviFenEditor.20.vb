@@ -78,9 +78,10 @@ Partial Public Class TorviFenEditor
         End If
     End Sub
 
-    ''' <summary>Takes up the edit whose 【find】 text starts the clicked line (tmpStr).</summary>
+    ''' <summary>Takes up the edit whose 【find】 text starts the note box's line at the click (its selection start).</summary>
     Private Sub revise2()
-        Dim findText As String = GetBetween(tmpStr, "【", "】")
+        Dim lineStart As Integer = rtbNote1.Text.LastIndexOf(vbLf, Math.Max(rtbNote1.SelectionStart - 1, 0)) + 1
+        Dim findText As String = GetBetween(rtbNote1.Text.Substring(lineStart), "【", "】")
         Dim index As Integer = edits.FindIndex(Function(ed) ed("findText") = findText)
         If index < 0 Then Return
         currentIndex = index

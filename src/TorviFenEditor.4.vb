@@ -68,13 +68,13 @@ Partial Public Class TorviFenEditor
     End Sub
 
     ''' <summary>
-    ''' For Role.Chinese and unknown roles this returns the current systemPrompt unchanged.
+    ''' For unknown roles this returns the current systemPrompt unchanged.
     ''' </summary>
     Private Function GetSystemPromptByRole() As String
         Select Case CurrentRole
             Case Role.Chinese
                 ApplyTheme(CNTheme)
-                Return systemPrompt
+                Return systemPromptCN
             Case Role.English
                 ApplyTheme(ENTheme)
                 Return systemPromptSCI

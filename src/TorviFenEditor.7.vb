@@ -272,7 +272,7 @@ Partial Public Class TorviFenEditor
         Return False ' 不包含任何特殊字符
     End Function
 
-    Private Sub btnReplace_Click(sender As Object, e As EventArgs)
+    Private Sub btnReplace_Click(sender As Object, e As EventArgs) Handles btnReplace.Click
         Try
             ' Disabled first so a repeated Enter or click cannot paste twice while this runs.
             btnReplace.Enabled = False
@@ -334,6 +334,7 @@ Partial Public Class TorviFenEditor
         Catch ex As Exception
             UpdateStatus("替换错误: " & ex.Message, "Red")
         End Try
+        btnReplace.Enabled = True
     End Sub
 
 

@@ -26,6 +26,7 @@ Module Tests
         New TestCase With {.Name = "revise-all", .Body = AddressOf ReviseWholeDocument},
         New TestCase With {.Name = "clear", .Body = AddressOf ClearHighlightsAndComments},
         New TestCase With {.Name = "note-click", .Body = AddressOf NoteLineIsTakenUp},
+        New TestCase With {.Name = "replace-paragraph", .Body = AddressOf EnterPutsTheReplacementInThePaper},
         New TestCase With {.Name = "save-page", .Body = AddressOf PreviewPageIsSavedAsPng},
         New TestCase With {.Name = "wait-doc", .WithDocument = False, .Body = AddressOf WaitsForADocument},
         New TestCase With {.Name = "progress", .Body = AddressOf BatchProgressIsShown},
@@ -93,6 +94,8 @@ Module Tests
         Next
         Click("lblRoleToggle")
         Check(C("lblRoleToggle").Text = "中" AndAlso Form.BackColor = Color.CornflowerBlue, "back to Chinese")
+        Dim prompt As String = CStr(Glob("systemPrompt"))
+        Check(prompt.Split({"【科技期刊编校规则】"}, StringSplitOptions.None).Length = 2 AndAlso Not expected.Any(Function(e) prompt.Contains(e.Item2)), "the Chinese prompt back, once")
         Check(GetSetting("MyApp", "bin", "CurrentRole", "") = "Chinese", "role saved")
         Await Task.CompletedTask
     End Function
@@ -193,6 +196,7 @@ Module Tests
         If phase = 1 Then
             Click("lblSetting")
             Dim f As Form2 = Application.OpenForms.OfType(Of Form2)().First()
+            Check(f.Location = New Point(Form.Left - f.Width + 10, Form.Height - 80 - f.Height), "opened where setForm2 puts it: " & f.Location.ToString())
             f.txtAPI.Text = "sk-own-key-1"
             f.txtSerial.Text = "SERIAL-123"
             f.btnUpdate.PerformClick()
@@ -354,15 +358,35 @@ Module Tests
         LoadReply(Reply)
         Dim box As RichTextBox = CType(C("rtbNote1"), RichTextBox)
         Await Task.Delay(300)
-        Dim lineStart As Integer = box.Text.IndexOf("3.【")
-        box.Select(lineStart, 0)
+        Dim inFind As Integer = box.Text.IndexOf("PH值需控制")
+        box.Select(inFind, 0)
         box.ScrollToCaret()
         Await Task.Delay(300)
-        Cursor.Position = box.PointToScreen(box.GetPositionFromCharIndex(lineStart) + New Size(2, 2))
+        Cursor.Position = box.PointToScreen(box.GetPositionFromCharIndex(inFind) + New Size(2, 2))
         Await Task.Delay(300)
         Click(box)
         Check(CInt(Fld("currentIndex")) = 2 AndAlso Status() = "第 3/3 条", "third edit taken up: " & Status())
         Check(Live().Contains("『溶液PH值需控制』"), "and found in the paper")
+    End Function
+
+    ' J21: Enter in the compact view's replacement box loads the cursor paragraph while the box is
+    ' empty; with a corrected text in it, Enter puts that text into the paper in its place.
+    Private Async Function EnterPutsTheReplacementInThePaper(phase As Integer) As Task
+        Dim statuses As New List(Of String)
+        AddHandler C("lblStatus").TextChanged, Sub() statuses.Add(Status())
+        Click("ckbMinToMax")
+        Dim at As Integer = Word().ActiveDocument.Content.Text.IndexOf("取5mL")
+        Word().Selection.SetRange(at + 2, at + 2)
+        Dim box As Control = C("rtbReplace1")
+        Dim onKey = GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        onKey.Invoke(box, {New KeyEventArgs(Keys.Enter)})
+        Check(C("rtbSentence1").Text.StartsWith("取5mL电解液"), "the cursor paragraph loaded: " & C("rtbSentence1").Text)
+        box.Text = "Take 5 mL of the electrolyte."
+        onKey.Invoke(box, {New KeyEventArgs(Keys.Enter)})
+        Check(statuses.Contains("已替换"), "replaced: " & String.Join(" | ", statuses))
+        Check(Live().Contains("2 实验" & vbLf & "Take 5 mL of the electrolyte.") AndAlso Not Live().Contains("取5mL"), "the paper holds the replacement: " & Live())
+        Await Task.Delay(500)
+        Check(Form.Visible AndAlso C("btnReplace").Enabled, "the program runs on, ready for the next")
     End Function
 
     ' J16: the preview page of the edit shown is saved as a PNG.

@@ -1,11 +1,11 @@
 ' Stand-in for Word/WPS (Microsoft.Office.Interop.Word is a host program's object model that no
 ' registry serves). It is one plain in-memory document with per-character bold, italic, sub- and
 ' superscript, colour, shading and highlight, comments, find/replace, paragraphs, sentences and a
-' selection, with only the members the program calls. It opens the UTF-8 text file named by the
-' environment variable WORD_STANDIN_DOC (one paragraph a line). SaveAs2 writes the text to the
-' path given; after every change the document as it stands goes to "<doc>.live.txt" with the
-' program's own tags (┌sub┐ └sup┘ «italic» ╠bold╣, 『』 around highlighted or coloured text),
-' then one line per comment.
+' selection with clipboard copy and paste as RTF, with only the members the program calls. It
+' opens the UTF-8 text file named by the environment variable WORD_STANDIN_DOC (one paragraph a
+' line). SaveAs2 writes the text to the path given; after every change the document as it stands
+' goes to "<doc>.live.txt" with the program's own tags (┌sub┐ └sup┘ «italic» ╠bold╣, 『』 around
+' highlighted or coloured text), then one line per comment.
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -542,6 +542,30 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         Public Sub Copy()
             r.Copy()
+        End Sub
+
+        ''' <summary>
+        ''' Puts the clipboard's RTF, read through a RichTextBox as the program reads it, in place of
+        ''' the selection with the character formatting that reading reports, and collapses after it.
+        ''' </summary>
+        Public Sub Paste()
+            Using box As New System.Windows.Forms.RichTextBox()
+                box.Rtf = CStr(System.Windows.Forms.Clipboard.GetData(System.Windows.Forms.DataFormats.Rtf))
+                Dim s As Integer = r.StartPos
+                r.Text = box.Text.Replace(vbLf, vbCr)
+                For i As Integer = 0 To box.TextLength - 1
+                    box.Select(i, 1)
+                    Dim c As System.Drawing.Color = box.SelectionColor
+                    r.Document.Formats(s + i) = New CharFormat() With {.Bold = box.SelectionFont.Bold, .Italic = box.SelectionFont.Italic,
+                        .Underline = box.SelectionFont.Underline, .Subscript = box.SelectionCharOffset < 0, .Superscript = box.SelectionCharOffset > 0, .Color = RGB(c.R, c.G, c.B)}
+                Next
+            End Using
+            r.Document.Changed()
+            r.Collapse(0)
+        End Sub
+
+        ''' <summary>The selection is the application's selection already, so it stays as it is.</summary>
+        Public Sub [Select]()
         End Sub
     End Class
 
