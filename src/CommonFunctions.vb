@@ -384,18 +384,18 @@ Module CommonFunctions
                 ' 清除文字底纹（三层方法确保有效）
                 ' 方法1：使用 Shading 清除
                 selection.Shading.Texture = 0 ' wdTextureNone
-                selection.Shading.BackgroundPatternColor = 0
-                selection.Shading.ForegroundPatternColor = 0
+                selection.Shading.BackgroundPatternColor = -16777216 ' wdColorAutomatic, not black (0)
+                selection.Shading.ForegroundPatternColor = -16777216
 
                 ' 方法2：强制设置字体底纹为无
                 selection.Font.Shading.Texture = 0
-                selection.Font.Shading.BackgroundPatternColor = 0
-                selection.Font.Shading.ForegroundPatternColor = 0
+                selection.Font.Shading.BackgroundPatternColor = -16777216
+                selection.Font.Shading.ForegroundPatternColor = -16777216
 
                 ' 方法3：段落级别底纹也清除
                 selection.Paragraphs.Shading.Texture = 0
-                selection.Paragraphs.Shading.BackgroundPatternColor = 0
-                selection.Paragraphs.Shading.ForegroundPatternColor = 0
+                selection.Paragraphs.Shading.BackgroundPatternColor = -16777216
+                selection.Paragraphs.Shading.ForegroundPatternColor = -16777216
 
                 ' 3. 清除高亮
                 selection.HighlightColorIndex = 0 ' wdNoHighlight (不高亮)

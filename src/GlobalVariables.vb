@@ -328,7 +328,7 @@ Public systemPromptCN As String = systemPrompt
         Affiliation = GetSetting("MyApp", "bin", "Affiliation", "")
         SubjectCategory = GetSetting("MyApp", "bin", "SubjectCategory", "")
         ApplicationScenarios = GetSetting("MyApp", "bin", "ApplicationScenarios", "")
-        Language = GetSetting("MyApp", "bin", "Language", "")
+        Language = GetSetting("MyApp", "bin", "Language", Language)
         Email_User = GetSetting("MyApp", "bin", "Email_User", "")
         If Affiliation <> "" Then
             systemPrompt = Affiliation & systemPrompt
@@ -388,7 +388,7 @@ Public systemPromptCN As String = systemPrompt
 
     Public Function isErrorProof(text As String) As Boolean
         Dim result As String = ""
-        Dim summaryPos As Object = text.IndexOf("结果表明") + text.IndexOf("摘要")
+        Dim summaryPos As Object = Math.Max(text.IndexOf("结果表明"), text.IndexOf("摘要"))
         Dim colonPos As Object = text.IndexOf("删除冒号")
         If summaryPos >= 0 AndAlso colonPos >= 0 Then result = "删除冒号"
         Select Case result
@@ -412,12 +412,17 @@ Public systemPromptCN As String = systemPrompt
             Dim exePath As String = Process.GetCurrentProcess().MainModule.FileName
             Dim keyPaths As String() = {"SOFTWARE\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION", "SOFTWARE\WOW6432Node\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION"}
             For Each keyPath As String In keyPaths
-                Using machineKey As RegistryKey = Registry.LocalMachine.OpenSubKey(keyPath, True)
-                    If machineKey IsNot Nothing Then
-                        machineKey.SetValue(exeName, ieVersion, RegistryValueKind.DWord)
-                        machineKey.SetValue(exePath, ieVersion, RegistryValueKind.DWord)
-                    End If
-                End Using
+                ' Without administrator rights the machine key cannot be opened for writing; the
+                ' user's key below is set all the same.
+                Try
+                    Using machineKey As RegistryKey = Registry.LocalMachine.OpenSubKey(keyPath, True)
+                        If machineKey IsNot Nothing Then
+                            machineKey.SetValue(exeName, ieVersion, RegistryValueKind.DWord)
+                            machineKey.SetValue(exePath, ieVersion, RegistryValueKind.DWord)
+                        End If
+                    End Using
+                Catch
+                End Try
                 Using userKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyPath, True)
                     If userKey IsNot Nothing Then
                         userKey.SetValue(exeName, ieVersion, RegistryValueKind.DWord)

@@ -115,9 +115,8 @@ Module Module1
             {"Fe2O3", "Fe┌2┐O┌3┐"}, {"Fe3O4", "Fe┌3┐O┌4┐"}
         }
 
-        ' Each rule runs on the running result, so entry order decides the outcome when one key
-        ' lies inside another, such as O2- within NO2-.
-        For Each entry In replacements
+        ' Each rule runs on the running result, so longer keys go first: O2- lies inside NO2-.
+        For Each entry In replacements.OrderByDescending(Function(kv) kv.Key.Length)
             If result.Contains(entry.Key) Then
                 result = result.Replace(entry.Key, entry.Value)
             End If
@@ -171,9 +170,9 @@ Module Module1
 
         ' 从后往前找结尾第一个不同的位置
         Dim endDiff = 0
-        ' The shared suffix may overlap the shared prefix when characters repeat; the check below
-        ' catches that.
-        While endDiff < Math.Min(len1, len2) AndAlso Str1(len1 - 1 - endDiff) = Str2(len2 - 1 - endDiff)
+        ' The shared suffix stops where the shared prefix ends, so the two never overlap when
+        ' characters repeat.
+        While endDiff < Math.Min(len1, len2) - startDiff AndAlso Str1(len1 - 1 - endDiff) = Str2(len2 - 1 - endDiff)
             endDiff += 1
         End While
 

@@ -175,9 +175,10 @@ Public Class RegisterHelper
         If String.IsNullOrEmpty(str) Then Return ""
         
         ' Backslashes are doubled first so the backslashes added by later replacements are not
-        ' doubled again. CRLF is replaced before LF and CR so that it becomes a single \n. Null
-        ' and empty input both give an empty string.
-        Return str.Replace("\", "\\").Replace("""", "\""").Replace(vbCrLf, "\n").Replace(vbLf, "\n").Replace(vbCr, "\r")
+        ' doubled again. CRLF is replaced before LF and CR so that it becomes a single \n; any
+        ' other control character, such as a tab, becomes \u00XX. Null and empty input both give
+        ' an empty string.
+        Return Text.RegularExpressions.Regex.Replace(str.Replace("\", "\\").Replace("""", "\""").Replace(vbCrLf, "\n").Replace(vbLf, "\n").Replace(vbCr, "\r"), "[\x00-\x1f]", Function(m) "\u" & AscW(m.Value).ToString("x4"))
     End Function
 
     ''' <summary>
@@ -229,7 +230,7 @@ Public Class RegisterHelper
     ''' </summary>
     Private Shared Function ExtractStringValue(json As String, key As String) As String
         ' This matches only the first occurrence anywhere in the text, ignores nesting, and
-        ' requires no space after the colon. The value ends at the next quote character.
+        ' requires no space after the colon. The value ends at the next unescaped quote.
         Dim pattern As String = """" & key & """:"""
         Dim startIdx As Integer = json.IndexOf(pattern)
         ' A missing key gives an empty string, so callers cannot tell it apart from an empty
@@ -237,12 +238,16 @@ Public Class RegisterHelper
         If startIdx = -1 Then Return ""
         
         ' For {"message":"ok"} the pattern starts at index 1 and is 11 characters long, so the
-        ' value starts at 12, ends at the quote at 14, and "ok" is returned.
+        ' value starts at 12, ends at the quote at 14, and "ok" is returned. A quote behind a
+        ' backslash is part of the value, and the value's escapes are undone.
         startIdx += pattern.Length
-        Dim endIdx As Integer = json.IndexOf("""", startIdx)
-        If endIdx = -1 Then Return ""
+        Dim endIdx As Integer = startIdx
+        While endIdx < json.Length AndAlso json(endIdx) <> """"c
+            endIdx += If(json(endIdx) = "\"c, 2, 1)
+        End While
+        If endIdx >= json.Length Then Return ""
         
-        Return json.Substring(startIdx, endIdx - startIdx)
+        Return Text.RegularExpressions.Regex.Unescape(json.Substring(startIdx, endIdx - startIdx))
     End Function
 
     ''' <summary>

@@ -33,7 +33,7 @@ Partial Public Class TorviFenEditor
             End If
 
         Catch ex As Exception
-            ReadNextSentence(True)
+            UpdateStatus("替换错误: " & ex.Message, "Red")
         End Try
     End Sub
     Private Sub btnProof_Click(sender As System.Object, e As System.EventArgs) Handles btnProof.Click
@@ -142,6 +142,7 @@ Partial Public Class TorviFenEditor
         ' =====设置显示文档===保存原始界面状态=====================
         Dim originalVisible As Boolean = wordApp.Visible
         Dim originalScreenUpdating As Boolean = wordApp.ScreenUpdating
+        Dim currentUser As String = wordApp.UserName '获取原本者的批注用户名
 
         ' ========强制文档可见===并禁用屏幕刷新（提升性能）=====================================
         Try
@@ -173,7 +174,6 @@ Partial Public Class TorviFenEditor
             Dim idx As Integer = 0
             Dim totalItems As Integer = GlobalVariables.edits.Count
 
-            Dim currentUser As String = wordApp.UserName '获取原本者的批注用户名
             If Not isAuthored Then
                 If String.IsNullOrEmpty(currentUser) Then
                 ElseIf currentUser.Contains("林智编") Then
@@ -195,8 +195,6 @@ Partial Public Class TorviFenEditor
 
                     notModfiedCount += 1
                 Else
-                    successCount += 1
-
                     ' 确定批注颜色
                     Dim commentColor As String
                     commentColor =
@@ -222,6 +220,7 @@ Partial Public Class TorviFenEditor
                         If Not fromStart AndAlso Not searchRange.InRange(originalRange) Then
                             GoTo NextItem
                         End If
+                        successCount += 1
                         searchRange.HighlightColorIndex = 7 ' 黄色高亮
                         ' 执行替换（保留格式）
                         ReplaceAndFormatInWord(searchRange, replacedText, wordApp, commentColor)
@@ -243,6 +242,9 @@ Partial Public Class TorviFenEditor
                             End If
 
                         End If
+                    Else
+                        ' An edit whose text is not in the paper changed nothing and is not reported.
+                        GoTo NextItem
                     End If
 
                     ' 生成报告
@@ -303,6 +305,7 @@ NextItem:
             Try
                 wordApp.ScreenUpdating = originalScreenUpdating
                 wordApp.Visible = originalVisible
+                wordApp.UserName = currentUser ' 出错时也恢复批注用户名
             Catch
                 ' 忽略恢复时的权限错误
             End Try

@@ -81,11 +81,13 @@ Partial Public Class TorviFenEditor
                 .MatchCase = False
             End With
 
+            Dim foundCount As Integer = 0 ' 本条修改在选区内的匹配数
             Do While rangeToUse.Find.Execute    '逐个 windows 匹配文字
                 rangeToUse = rangeToUse.Find.Parent
                 ' With wdFindStop the search can run on past the selection to the end of the
                 ' document, so the first match outside the selection ends the loop.
                 If Not rangeToUse.InRange(selectedRange) Then Exit Do
+                foundCount += 1
 
                 rangeToUse.HighlightColorIndex = 7 '可选步骤：高亮
                 ReplaceAndFormatInWord(rangeToUse, replacedText, wordApp, bubbleStyle) '先更新 InRange 选区
@@ -98,12 +100,13 @@ Partial Public Class TorviFenEditor
                 If GlobalVariables.isAuthored Then strNameAndVersion = "【林智编" & GlobalVariables.softVersion & "】"
 
                 If suggest = "需核" Then
-                    isJiheBi += 1
+                    ' An edit counts once towards the review rate, however often it matches.
+                    If foundCount = 1 Then isJiheBi += 1
                     Dim newComment As String = strNameAndVersion & "修改" & vbCrLf & "【" & findText & "】" & vbCrLf & "【" & replacedText & "】" & vbCrLf & "理由" & editReason & vbCrLf & "建议：『需核』" & vbCrLf & "请答复【改】 Or 【不改】"
                     InsertCommentWithStyle(wordApp, selected, strNameAndVersion, newComment, bubbleStyle)
                 End If
 
-                If rangeToUse.Find.Found Mod GlobalVariables.SpeedFactor = 0 Then
+                If foundCount Mod GlobalVariables.SpeedFactor = 0 Then
                     Application.DoEvents() ' 允许窗口刷新
                 End If
 

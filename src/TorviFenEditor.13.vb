@@ -180,10 +180,8 @@ Partial Public Class TorviFenEditor
         End Try
 
         Try
-            appObj.CommandBars.FindControl(ID:=204).Execute()
-            If Not isOn Then
-                appObj.CommandBars.FindControl(ID:=204).Execute()
-            End If
+            ' The control toggles track changes, so it is used only when the state differs.
+            If appObj.ActiveDocument.TrackRevisions <> isOn Then appObj.CommandBars.FindControl(ID:=204).Execute()
             ' The SendKeys fallback runs only when the command bar call throws.
             Exit Sub
         Catch
@@ -193,7 +191,6 @@ Partial Public Class TorviFenEditor
             ' Ctrl+Shift+E goes to whichever window has focus, so Word is activated first.
             appObj.Activate()
             SendKeys.Send("^+e")
-            If Not isOn Then SendKeys.Send("^+e")
         Catch
         End Try
     End Sub

@@ -38,12 +38,14 @@ Partial Public Class TorviFenEditor
             Return
         End If
 
+        ' The passage is kept apart from the selection, which Select moves to each hit.
+        Dim selectedRange = sel.Range.Duplicate
         For Each edit In edits
             Dim replacedText = edit("replacedText").Trim()
             Dim editReason = edit("editReason")
             Dim decision = edit("decision")
 
-            Dim keywordRange = sel.Range.Duplicate
+            Dim keywordRange = selectedRange.Duplicate
             With keywordRange.Find
                 .ClearFormatting()
                 .Text = replacedText
@@ -56,7 +58,9 @@ Partial Public Class TorviFenEditor
                 .Execute()
             End With
 
-            While keywordRange.Find.Found
+            ' After the first hit the search runs on from a collapsed range to the document's end,
+            ' so a hit past the passage ends the loop.
+            While keywordRange.Find.Found AndAlso keywordRange.InRange(selectedRange)
                 keywordRange = keywordRange.Find.Parent
                 ' 7 is Word's yellow highlight.
                 keywordRange.HighlightColorIndex = 7

@@ -96,7 +96,7 @@ Partial Public Class TorviFenEditor
 
     '显示当前记录
     Private Sub ShowCurrentRecord()
-        On Error Resume Next
+        On Error GoTo ShowFailed
         If currentIndex < 0 Then currentIndex = 0
         ' This keeps the index inside the list after moving past either end. With an empty list it
         ' ends at -1.
@@ -122,6 +122,9 @@ Partial Public Class TorviFenEditor
 
         '定位原文位置
         Call FindAndHighlight(record("findText"))
+        Exit Sub
+ShowFailed:
+        MsgBox("显示修改意见出错：" & Err.Description, vbExclamation)
     End Sub
 
     '定位到文档段落位置
@@ -270,7 +273,6 @@ Partial Public Class TorviFenEditor
             badgeExtra = "badge-keep"
         End If
         EditTemplate = EditTemplate.Replace("{{DECISION}}", decision)
-        EditTemplate = EditTemplate.Replace("{{BADGE_EXTRA}}", badgeExtra)
 
         ' 替换Suggestion徽章
         Dim suggestExtra As String = ""
@@ -282,6 +284,8 @@ Partial Public Class TorviFenEditor
         Else
             suggestExtra = ""
         End If
+        ' The decision badge is filled in after 需核 may have changed its style.
+        EditTemplate = EditTemplate.Replace("{{BADGE_EXTRA}}", badgeExtra)
         EditTemplate = EditTemplate.Replace("{{SUGGESTION}}", suggest)
         EditTemplate = EditTemplate.Replace("{{SUGGEST_EXTRA}}", suggestExtra)
 

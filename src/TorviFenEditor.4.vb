@@ -99,7 +99,7 @@ Partial Public Class TorviFenEditor
 
     Private Function TryFixJson(ByVal input As String) As String
         ' 尝试修复 JSON 格式
-        If input.Contains("(") AndAlso input.Contains(")") Then
+        If input.Contains("(") AndAlso input.LastIndexOf(")") > input.IndexOf("(") Then
             ' This strips a wrapper such as cb({a:1}), keeping the text between the first "(" and
             ' the last ")".
             input = input.Substring(input.IndexOf("(") + 1)
@@ -109,7 +109,7 @@ Partial Public Class TorviFenEditor
         ' string.
         Dim startIndex As Integer = Math.Max(input.IndexOf("{"), 0)
         Dim endIndex As Integer = Math.Min(input.LastIndexOf("}") + 1, input.Length)
-        Return input.Substring(startIndex, endIndex - startIndex)
+        Return If(endIndex > startIndex, input.Substring(startIndex, endIndex - startIndex), "")
     End Function
 
     Private Sub ApplyRoundedCorners(ByVal form As Form, ByVal radius As Integer)
@@ -162,9 +162,8 @@ Partial Public Class TorviFenEditor
         If FontSize < 10 Then FontSize = 10
         If FontSize > 15 Then FontSize = 15
         rtbNote1.Font = New Font("Arial", FontSize)
-        ' The stored size replaces the width-based size. On first run the stored value is 0, and
-        ' SetFontSize leaves the Arial font alone for sizes up to 10.
-        FontSize = GetSetting("MyApp", "bin", "FS", 0)
+        ' The stored size replaces the width-based size, which stays until a size is stored.
+        FontSize = GetSetting("MyApp", "bin", "FS", FontSize)
         SetFontSize(FontSize)
 
         lblTitleEN.Text = softNameEN & softVersion
@@ -297,7 +296,7 @@ Partial Public Class TorviFenEditor
         appName = "【林智编】不改记录[" & softID & "]"  '某时修改日志
         declinedLogFilePath = System.IO.Path.Combine(Application.StartupPath, appName & ".txt")
 
-        AI_Eidit_declined = "批号[" & DateTime.Now().ToString("yyyy-MM-dd hh:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit_declined & vbCrLf
+        AI_Eidit_declined = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit_declined & vbCrLf
 
         ' 将日志记录到文件
         If File.Exists(declinedLogFilePath) Then
@@ -313,7 +312,7 @@ Partial Public Class TorviFenEditor
         appName = "【林智编】审改报告[" & DateTime.Now().ToString("yyyy-MM-dd") & "]"  '某时修改日志
         logFilePath = System.IO.Path.Combine(Application.StartupPath, appName & ".txt")
 
-        AI_Eidit = "批号[" & DateTime.Now().ToString("yyyy-MM-dd hh:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit & vbCrLf
+        AI_Eidit = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit & vbCrLf
         ' 将日志记录到文件
         If File.Exists(logFilePath) Then
             File.AppendAllText(logFilePath, Environment.NewLine)
@@ -334,16 +333,14 @@ Partial Public Class TorviFenEditor
             File.Create(logFilePath).Close()
         End If
         Dim logEntryContent As String = "【" & originalText & "】→【" & aiReply & "】。理由：" & NoteStr & vbCrLf
+        ' The entry is written once, whichever of its parts are empty.
         If originalText <> "" And aiReply <> "" Then
             File.AppendAllText(logFilePath, logEntryContent)
-        End If
-        If NoteStr = "" Then
+        ElseIf NoteStr = "" Then
             File.AppendAllText(logFilePath, logEntryContent)
         Else
             File.AppendAllText(logFilePath, logEntryContent)
         End If
-
-        File.AppendAllText(logFilePath, logEntryContent)
 
     End Sub
     Private Sub declined_LogEntry(ByVal AI_Eidit As String)
@@ -373,20 +370,24 @@ Partial Public Class TorviFenEditor
     Private Sub WriteRtfToDocx(ByVal rtbSentence1 As RichTextBox, ByVal rtbNote1 As RichTextBox, ByVal action As String)
         Dim docxPath As String = System.IO.Path.Combine(Application.StartupPath, "EditedContent.docx")
 
+        Dim wordApp As Object = Nothing
         Try
             ' 创建 Word 应用程序实例
-            Dim wordApp As Object = CreateObject("Kwps.Application")
+            wordApp = CreateObject("Kwps.Application")
             wordApp.Visible = True
 
             ' 创建新的 Word 文档
             Dim doc As Object = wordApp.Documents.Add()
 
-            ' 将 RichTextBox 内容转换为 RTF 格式并添加到 Word 文档
-            Dim edContent1 As String = $"{DateTime.Now}" & vbCrLf &
-                              $"AI工具：{Application.ProductName} {Application.ProductVersion} ({AIversion})" & vbCrLf &
-                              $"原句：{rtbSentence1.Rtf}" & vbCrLf &
-                              $"AI回复：{rtbNote1.Rtf}" & vbCrLf &
-                              $"操作：{action}" & vbCrLf
+            ' 将 RichTextBox 内容转换为 RTF 格式并添加到 Word 文档：两段富文本插入一个文档，得到一份有效的 RTF
+            Dim edBox As New RichTextBox()
+            edBox.AppendText($"{DateTime.Now}" & vbCrLf &
+                              $"AI工具：{Application.ProductName} {Application.ProductVersion} ({AIversion})" & vbCrLf & "原句：")
+            edBox.Select(edBox.TextLength, 0) : edBox.SelectedRtf = rtbSentence1.Rtf
+            edBox.AppendText(vbCrLf & "AI回复：")
+            edBox.Select(edBox.TextLength, 0) : edBox.SelectedRtf = rtbNote1.Rtf
+            edBox.AppendText(vbCrLf & $"操作：{action}" & vbCrLf)
+            Dim edContent1 As String = edBox.Rtf
 
             ' 使用剪贴板将 RTF 内容添加到 Word
             Dim dataObject As New DataObject()
@@ -410,8 +411,10 @@ Partial Public Class TorviFenEditor
 
             UpdateStatus("内容已成功写入到 DOCX 文件中。", "DarkGray")
         Catch ex As Exception
-            ' Failures are only shown in the status line and are not rethrown.
+            ' Failures are only shown in the status line and are not rethrown; the application
+            ' started here is closed without saving.
             UpdateStatus("错误: " & ex.Message, "DarkGray")
+            If wordApp IsNot Nothing Then wordApp.Quit(0)
         End Try
     End Sub
 End Class

@@ -84,9 +84,7 @@ Partial Public Class TorviFenEditor
                 End Using
 
                 ' 发送请求并处理流式响应
-                Dim response As HttpWebResponse = request.GetResponse()
-                Dim responseStream As Stream = response.GetResponseStream()
-                Dim streamReader As New StreamReader(responseStream)
+                Using response As HttpWebResponse = request.GetResponse(), responseStream As Stream = response.GetResponseStream(), streamReader As New StreamReader(responseStream)
 
                 ' 逐行读取流式响应
                 While Not streamReader.EndOfStream
@@ -96,9 +94,8 @@ Partial Public Class TorviFenEditor
                     If line.StartsWith("data: ") AndAlso line <> "data: [DONE]" Then
                         ' The prefix "data: " is 6 characters long.
                         Dim jsonData As String = line.Substring(6) ' 去掉"data: "前缀
-                        ' A "stop" chunk handled here appends the reply and may advance to the
-                        ' next paragraph. That work runs inside this read loop, before any later
-                        ' chunk such as the usage one is read.
+                        ' A "stop" chunk handled here appends the reply and queues the next
+                        ' batch, which starts after this loop has read the usage chunk.
                         ProcessStreamingResponse(jsonData)
 
                         ' 尝试解析最终的 usage 统计
@@ -119,6 +116,7 @@ Partial Public Class TorviFenEditor
                         End Try
                     End If
                 End While
+                End Using
 
                 ' Accumulate usage into task-level buffers
                 ResetSegmentUsage()
@@ -234,9 +232,10 @@ Partial Public Class TorviFenEditor
                                     If rtbAImsgs.Text = "" Then rtbAImsgs.Text = rtbNote1.Text Else rtbAImsgs.Text = rtbAImsgs.Text & vbCrLf & rtbNote1.Text
                                     SkipToParagraphEnd()
                                     ' At the end of the document, processing stops instead of
-                                    ' moving on to the next paragraph.
+                                    ' moving on to the next paragraph. The next batch starts once
+                                    ' this reply has been read to its end and its response closed.
                                     If Not isEndofDoc Then
-                                        btnSkip_Click(Me, New EventArgs())
+                                        BeginInvoke(Sub() btnSkip_Click(Me, New EventArgs()))
                                     End If
                                 End If
                             End If
@@ -289,6 +288,7 @@ Partial Public Class TorviFenEditor
 
             Dim FigureListText As String = String.Join(vbCrLf, figureList) & vbCrLf & String.Join(vbCrLf, figureListEn)
             Dim TableListText As String = String.Join(vbCrLf, tableList) & vbCrLf & String.Join(vbCrLf, tableListEn)
+            chartTitles = figureList.Concat(figureListEn).Concat(tableList).Concat(tableListEn).ToList()
         Catch ex As Exception
             UpdateStatus("文档访问错误: " & ex.Message, "DarkGray")
             Return
@@ -320,7 +320,7 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         ' 假设第一行是中文标题
         If lines.Length >= 1 Then
@@ -341,7 +341,7 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         For i = 0 To lines.Length - 1
             If lines(i).Trim().StartsWith("摘要：") Then
@@ -359,14 +359,15 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         For i = 0 To lines.Length - 1
             If lines(i).Trim().StartsWith("关键词：") Then
                 ' 4 is the length of "关键词：".
                 chineseKeywords = lines(i).Substring(4).Trim()
             ElseIf lines(i).Trim().StartsWith("Keywords:") OrElse lines(i).Trim().StartsWith("Key words:") Then
-                englishKeywords = lines(i).Substring(9).Trim()
+                ' The label is "Keywords:" or "Key words:", so the text after its colon is taken.
+                englishKeywords = lines(i).Substring(lines(i).IndexOf(":") + 1).Trim()
             End If
         Next
     End Sub
@@ -376,7 +377,7 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         For i = 0 To lines.Length - 1
             If lines(i).Trim().StartsWith("中图分类号：") Then
@@ -392,7 +393,7 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         For i = 0 To lines.Length - 1
             If lines(i).Trim().StartsWith("图") OrElse lines(i).Trim().StartsWith("Figure") OrElse lines(i).Trim().StartsWith("Fig.") Then
@@ -413,11 +414,11 @@ Partial Public Class TorviFenEditor
         Dim content As String = currentDoc.Content.Text
 
         ' 根据文档的实际格式调整分割和识别逻辑
-        Dim lines As String() = content.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+        Dim lines As String() = content.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         For Each line In lines
             ' 检查是否为章节标题的格式
-            If Regex.IsMatch(line.Trim(), "^\d+(\.\d+)*$") Then
+            If Regex.IsMatch(line.Trim(), "^\d+(\.\d+)*\s+\S") Then
                 ' 直接添加到列表中
                 sectionTitles.Add(line.Trim())
             End If
@@ -435,6 +436,9 @@ Partial Public Class TorviFenEditor
             ' the document.
             currentSelection.Start = 0
             currentSelection.End = 0
+            ' Both lists start empty for each document opened.
+            chartTitles = New List(Of String)()
+            sectionTitles = New List(Of String)()
             ExtractTitles()
             ExtractAbstracts()
             ExtractKeywords()
@@ -483,11 +487,10 @@ Partial Public Class TorviFenEditor
                         ' 如果理由在→号后面，提取理由
                         editReason = parts(1).Split({"。理由："}, StringSplitOptions.None)(1).Split({"决定："}, StringSplitOptions.None)(0).Trim()
                     End If
-                    ' A line that passed the check above must also contain "决定：" and "建议：".
-                    ' Otherwise index 1 is out of range and this throws.
-                    Dim decision = parts(1).Split({"决定："}, StringSplitOptions.None)(1).Trim()
+                    ' A line without "决定：" or "建议：" gets an empty decision or suggestion.
+                    Dim decision = If(parts(1).Contains("决定："), parts(1).Split({"决定："}, StringSplitOptions.None)(1).Trim(), "")
                     decision = GetBetween(decision, "〖", "〗")
-                    Dim suggest = parts(1).Split({"建议："}, StringSplitOptions.None)(1).Trim()
+                    Dim suggest = If(parts(1).Contains("建议："), parts(1).Split({"建议："}, StringSplitOptions.None)(1).Trim(), "")
                     suggest = GetBetween(suggest, "〖", "〗")
 
                     ' 验证修改是否符合要求

@@ -81,7 +81,7 @@ Partial Public Class TorviFenEditor
                 replacedText = edit("replacedText")
                 decision = edit("decision")
                 editReason = edit("editReason")
-                cnt &= i & ".【" & findText & "】→【" & replacedText & "】。理由：" & editReason & "决定：〖" & decision & "〗。建议：〖" & proofSuggest & "〗。" & vbCrLf & vbCrLf
+                cnt &= i & ".【" & findText & "】→【" & replacedText & "】。理由：" & editReason & "决定：〖" & decision & "〗。建议：〖" & edit("suggest") & "〗。" & vbCrLf & vbCrLf
             Next
             rtbNote1.Text = cnt
             isProofed = True
@@ -141,7 +141,9 @@ Partial Public Class TorviFenEditor
                         '在已有的note中添加接受修改的按钮（已是校对状态，因此已有的note不再添加接受修改按钮）
                     End If
                     ' 更新startIndex以避免重复替换相同的文本部分
-                    startIndex = foundIndex1 + replacedText.Length - 1 ' 到被替换字符串 - 1
+                    ' At least one character on, so a match left as it is or a one-character
+                    ' replacement is not found again at the same place.
+                    startIndex = foundIndex1 + Math.Max(replacedText.Length - 1, 1) ' 到被替换字符串 - 1
                 Else
                     Exit While ' 如果没有找到更多匹配项，退出循环
                 End If
@@ -202,8 +204,7 @@ Partial Public Class TorviFenEditor
             Next
 
             ' 选定当前选中段落的上一段末尾
-            wpsSelection.MoveUp(Unit:=5, Count:=1) ' wdLine (5) 对于 Excel 用 wdCellAbove
-            wpsRange = wpsSelection.Paragraphs(1).Range
+            wpsRange = wpsSelection.Paragraphs(1).Previous.Range
             ' 使用 wpsRange 添加批注内容
             wpsRange.Comments.Add(wpsRange, note)
 
@@ -518,7 +519,7 @@ Partial Public Class TorviFenEditor
 
             ' 检查选择区域是否需要进一步缩小
             sentenceStart = currentSelection.Start
-            sentenceEnd = currentSelection.End
+            sentenceEnd = tmp
 
             Dim hasSelection As Boolean = sentenceEnd > sentenceStart
             If hasSelection Then

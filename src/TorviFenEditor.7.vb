@@ -41,9 +41,6 @@ Partial Public Class TorviFenEditor
 
                 ' 检查段落是否为空
                 If Not String.IsNullOrWhiteSpace(paragraphText) Then
-                    ' 显示段落文本到 rtbNote1
-                    rtbNote1.Text = paragraphText
-
                     ' 将选择设置为段落范围
                     currentSelection.SetRange(sentenceStart, sentenceEnd)
 
@@ -58,6 +55,8 @@ Partial Public Class TorviFenEditor
                         rtbReplace1.SelectAll()
                         rtbReplace1.SelectionStart = 0
                     End If
+                    ' 显示段落文本到 rtbNote1: after the sentence box, whose TextChanged clears rtbNote1
+                    rtbNote1.Text = paragraphText
 
                     UpdateStatus("当前段落已加载（从光标处）", "Green")
                 Else
@@ -75,7 +74,7 @@ Partial Public Class TorviFenEditor
         Try
             Dim cursorPosition As Long = currentSelection.Start
             Dim fullText As String = currentDoc.Content.Text
-            Dim pattern As String = "\r\n\s*\r\n" ' 空行表示段落分隔
+            Dim pattern As String = "\r\n?\s*\r\n?" ' 空行表示段落分隔（Word 的段落标记是单个 \r）
             Dim matches As MatchCollection = Regex.Matches(fullText, pattern)
 
             ' 查找光标之前最近的段落分隔
@@ -174,9 +173,9 @@ Partial Public Class TorviFenEditor
                 rtbReplace1.Text = ""
                 UpdateStatus("未找到句子结束符，已选择段落", "Blue")
             End If
-            ' Deletes only a paragraph whose loaded text is exactly one newline, then reloads from
-            ' the cursor.
-            If removeEmptyLines AndAlso rtbSentence1.Text = Environment.NewLine Then
+            ' Deletes only a paragraph whose loaded text is exactly one newline (a rich text box
+            ' reports a line feed alone), then reloads from the cursor.
+            If removeEmptyLines AndAlso rtbSentence1.Text = vbLf Then
                 currentSelection.Delete()
                 UpdateStatus("空行已删除", "Blue")
                 ReadCurrentParagraphFromCursor()
@@ -378,7 +377,7 @@ Partial Public Class TorviFenEditor
     End Sub
 
     Private Sub setForm2()
-        Form2.Top = Me.Height - 80 - Form2.Height
+        Form2.Top = Me.Top + Me.Height - 80 - Form2.Height
         ' Places Form2 to the left of this form, overlapping it by 10 pixels.
         Form2.Left = Me.Left - Form2.Width + 10
         Form2.BringToFront()

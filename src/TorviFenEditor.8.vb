@@ -71,10 +71,10 @@ Partial Public Class TorviFenEditor
             ' cannot be changed afterwards.
             request.ContentLength = data.Length
 
-            Using requestStream__1 As New MemoryStream()
+            Using requestStream__1 As New MemoryStream(), requestStream__2 As Stream = request.GetRequestStream()
                 requestStream__1.Write(data, 0, data.Length)
                 requestStream__1.Position = 0
-                requestStream__1.CopyTo(request.GetRequestStream())
+                requestStream__1.CopyTo(requestStream__2)
             End Using
 
             Using response As WebResponse = request.GetResponse()
@@ -181,7 +181,7 @@ Partial Public Class TorviFenEditor
         End If
 
         PiecesTotal = SegmentsList.Count
-        UpdateStatus($"✅ 手动文本已拆分：{SegmentsList.Count + 1}个片段，AI正在审校。", "Green")
+        UpdateStatus($"✅ 手动文本已拆分：{SegmentsList.Count}个片段，AI正在审校。", "Green")
 
     End Sub
     Private Sub OneCheck()
@@ -225,11 +225,14 @@ Partial Public Class TorviFenEditor
                     isEndofDoc = True
                     Exit Do
                 End If
-                Dim paraWordCount = CountWords(paraText)
+                ' paraText holds the whole selection so far, so the new paragraph's words are what
+                ' it adds to the batch's total.
+                Dim paraWordCount = CountWords(paraText) - totalWordCount
 
-                ' A paragraph that would push the batch past 4000 words is not added, and the loop
-                ' stops.
+                ' A paragraph that would push the batch past 4000 words is not added: the selection
+                ' ends before it again, and the loop stops.
                 If totalWordCount + paraWordCount > 4000 Then
+                    currentSelection.End = previousEnd
                     Exit Do
                 End If
 
@@ -239,6 +242,7 @@ Partial Public Class TorviFenEditor
                     InStr(paraText, "Reference") > 0 Then
                     If Not isReference Then
                         isReference = True
+                        currentSelection.End = previousEnd
                         Exit Do
                     End If
                 End If

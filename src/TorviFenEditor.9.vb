@@ -122,7 +122,8 @@ Partial Public Class TorviFenEditor
 
 
         ' 规则1：带负号的上标，如CO$-
-        Dim regex1 As New Regex("([A-Z][a-z]?)(\d*)([\+-]?)", RegexOptions.IgnoreCase)
+        ' Case matters: an element starts with a capital letter.
+        Dim regex1 As New Regex("([A-Z][a-z]?)(\d*)([\+-]?)")
         For Each symbolMatch As Match In regex1.Matches(rngTxt)
             ' 选择匹配的化学符号部分
             With rng.Document.Range(rng.Start + symbolMatch.Groups(1).Index, rng.Start + symbolMatch.Groups(1).Index + symbolMatch.Groups(1).Length)

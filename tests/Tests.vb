@@ -19,6 +19,7 @@ Module Tests
         New TestCase With {.Name = "manual", .Body = AddressOf ManualReviewOfPastedText},
         New TestCase With {.Name = "manual-read", .Body = AddressOf ManualReviewReadsSelectionThenCursor},
         New TestCase With {.Name = "stream", .Body = AddressOf BatchStreamingReview},
+        New TestCase With {.Name = "stream-long", .WithDocument = False, .Body = AddressOf LongPaperIsStreamedBatchByBatch},
         New TestCase With {.Name = "browse", .Body = AddressOf BrowseEdits},
         New TestCase With {.Name = "apply-all", .Body = AddressOf ApplyAllEdits},
         New TestCase With {.Name = "apply-selection", .Body = AddressOf ApplyEditsInSelection},
@@ -32,7 +33,10 @@ Module Tests
         New TestCase With {.Name = "progress", .Body = AddressOf BatchProgressIsShown},
         New TestCase With {.Name = "update-notice", .Body = AddressOf UpdateNotice},
         New TestCase With {.Name = "trial-exhausted", .Body = AddressOf ExhaustedTrialStopsTheReview},
-        New TestCase With {.Name = "parse-rules", .Body = AddressOf ReplyParsingRules}
+        New TestCase With {.Name = "parse-rules", .Body = AddressOf ReplyParsingRules},
+        New TestCase With {.Name = "text-rules", .Body = AddressOf TextRules},
+        New TestCase With {.Name = "paper-info", .Body = AddressOf PaperInfoIsReadByParagraph},
+        New TestCase With {.Name = "highlight-selection", .Body = AddressOf ReplacementsAreHighlightedInTheSelection}
     }
 
     Private Const Reply As String =
@@ -80,7 +84,7 @@ Module Tests
         Check(C("lblRoleToggle").Text = "英" AndAlso Glob("CurrentRole").ToString() = "English", "role restored")
         Check(CStr(Glob("systemPrompt")).Contains("【英文期刊编校规则】"), "the role's prompt restored")
         Check(C("lblZoom").Text = "130%" AndAlso Form.Width = CInt(643 * 1.3), "zoom restored")
-        Check(C("lblFontSize").Text = "2", "font size restored")
+        Check(C("lblFontSize").Text = "16", "font size restored")
         Await Task.CompletedTask
     End Function
 
@@ -102,13 +106,13 @@ Module Tests
 
     Private Async Function FontSizeCyclesAndIsSaved(phase As Integer) As Task
         Dim seen As New List(Of String)
-        Check(C("lblFontSize").Text = "0", "a new user has no stored size")
+        Check(C("lblFontSize").Text = "14", "a new user gets the size from the window's width")
         For i As Integer = 1 To 13
             Click("lblFontSize")
             seen.Add(C("lblFontSize").Text)
         Next
-        Check(String.Join(",", seen) = "2,4,6,8,10,12,14,16,18,20,22,24,10", "sizes cycle: " & String.Join(",", seen))
-        Check(GetSetting("MyApp", "bin", "FS", "") = "10", "size saved")
+        Check(String.Join(",", seen) = "16,18,20,22,24,10,12,14,16,18,20,22,24", "sizes cycle: " & String.Join(",", seen))
+        Check(GetSetting("MyApp", "bin", "FS", "") = "24", "size saved")
         Await Task.CompletedTask
     End Function
 
@@ -196,7 +200,7 @@ Module Tests
         If phase = 1 Then
             Click("lblSetting")
             Dim f As Form2 = Application.OpenForms.OfType(Of Form2)().First()
-            Check(f.Location = New Point(Form.Left - f.Width + 10, Form.Height - 80 - f.Height), "opened where setForm2 puts it: " & f.Location.ToString())
+            Check(f.Location = New Point(Form.Left - f.Width + 10, Form.Top + Form.Height - 80 - f.Height), "opened where setForm2 puts it: " & f.Location.ToString())
             f.txtAPI.Text = "sk-own-key-1"
             f.txtSerial.Text = "SERIAL-123"
             f.btnUpdate.PerformClick()
@@ -236,10 +240,13 @@ Module Tests
         Click("chkManualInput")
         Check(C("btnSend").Visible AndAlso Not C("btnStart").Visible, "send button shown")
         C("rtbNote1").Text = "溶液PH值需控制在7左右，其它条件不变。"
+        Dim statuses As New List(Of String)
+        AddHandler C("lblStatus").TextChanged, Sub() statuses.Add(Status())
         Click("btnSend")
         Await Until(Function() Edits().Count = 2 AndAlso C("btnStart").Enabled, 30000, "the review's edits")
         Check(Edits().Any(Function(e) e("replacedText").Contains("『pH』")) AndAlso Edits().Any(Function(e) e("replacedText").Contains("『其他』")), "both errors found")
         Check(CInt(Glob("TAEN")) = 0, "a manual review of pasted text is not a counted use")
+        Check(statuses.Contains("✅ 手动文本已拆分：1个片段，AI正在审校。"), "one segment reported: " & String.Join(" | ", statuses))
     End Function
 
     Private Async Function ManualReviewReadsSelectionThenCursor(phase As Integer) As Task
@@ -261,12 +268,28 @@ Module Tests
     ' J13: 下一批 reads the batch, streams the reply into the note box and the AI message box, and
     ' moves past the batch.
     Private Async Function BatchStreamingReview(phase As Integer) As Task
+        Dim statuses As New List(Of String)
+        AddHandler C("lblStatus").TextChanged, Sub() If Status().StartsWith("读取") Then statuses.Add(Status())
         Click("btnSkip")
         Await Until(Function() C("rtbAImsgs").Text.Contains("亟须"), 30000, "the streamed reply")
         Await Until(Function() C("rtbAImsgs").Text.EndsWith("无修改意见。"), 30000, "the second batch")
         Check(C("rtbAImsgs").Text.Contains("『黏度』") AndAlso C("rtbNote1").Text = "无修改意见。", "replies gathered, the last one in the note box")
         Check(Word().Selection.Start = Word().ActiveDocument.Content.End, "selection moved past the batch")
+        Check(statuses.Count = 2 AndAlso statuses(0).StartsWith("读取 9 段") AndAlso statuses(1).StartsWith("读取 2 段"), "the references heading opens the second batch: " & String.Join(" | ", statuses))
         Check(GetSetting("MyApp", "bin", "TAEN", "") = "2", "one use counted a batch")
+    End Function
+
+    ' J13 on a paper of 8750 words: batches of at most 4000 words, each request answered and closed
+    ' before the next one waits on it.
+    Private Async Function LongPaperIsStreamedBatchByBatch(phase As Integer) As Task
+        File.WriteAllLines(DocPath, Enumerable.Repeat(String.Concat(Enumerable.Repeat("该材料的粘度适中循环性能良好", 25)), 25))
+        Environment.SetEnvironmentVariable("WORD_STANDIN_DOC", DocPath)
+        Await Until(Function() Fld("currentDoc") IsNot Nothing, 6000, "the connection")
+        Dim statuses As New List(Of String)
+        AddHandler C("lblStatus").TextChanged, Sub() If Status().StartsWith("读取") Then statuses.Add(Status())
+        Click("btnSkip")
+        Await Until(Function() statuses.Count >= 3 AndAlso Word().Selection.Start = Word().ActiveDocument.Content.End, 60000, "the end of the paper: " & String.Join(" | ", statuses))
+        Check(String.Join(" | ", statuses) = "读取 11 段 962 字 | 读取 11 段 962 字 | 读取 3 段 262 字", "three batches: " & String.Join(" | ", statuses))
     End Function
 
     ' J10: the preview shows one edit, the edit is found and highlighted, and can be marked 不改.
@@ -275,6 +298,7 @@ Module Tests
         Click("btnNext")
         Check(CInt(Fld("currentIndex")) = 1 AndAlso Status() = "第 2/3 条", "second edit: " & Status())
         Check(Live().Contains("『参数及分子量对材』"), "second edit highlighted in the paper")
+        Check(CStr(CObj(C("web1")).DocumentText).Contains("badge badge-verify"), "an edit to be checked has the verify badge")
         Click("btnPrev")
         Check(Live().Contains("『材料的粘度适中，』") AndAlso Not Live().Contains("『参数及分子量对材』"), "only the first edit highlighted")
         Click("chkNotToReplace")
@@ -285,7 +309,7 @@ Module Tests
     ' J11: all edits are applied with track changes, highlights and comments, then the report,
     ' logs and saved copy are written and the dictionary corrects the rest.
     Private Async Function ApplyAllEdits(phase As Integer) As Task
-        LoadReply(Reply)
+        LoadReply(Reply & vbLf & "4.【不在文中的句子】→【不在『本』文中的句子】。理由：用词。决定：〖改〗。建议：〖不核〗。")
         Click("btnReplaceAll")
         Dim paper As String = Live()
         Check(paper.Contains("材料的『黏度』适中") AndAlso paper.Contains("溶液『pH』需控制"), "edits applied: " & paper)
@@ -298,6 +322,7 @@ Module Tests
         Check(File.Exists(Path.Combine(dir, "AI修改：论文.txt")), "saved as AI修改")
         Dim report As String = File.ReadAllText(Directory.GetFiles(dir, "审改报告：*.htm").Single())
         Check(report.Contains("before:""材料的粘度适中，""") AndAlso report.Contains("<span class=""mod-highlight"">黏度</span>"), "report items")
+        Check(Not report.Contains("不在文中的句子") AndAlso report.Contains("{no:3,"), "an edit not in the paper is not reported")
         Check(File.ReadAllText(Path.Combine(Application.StartupPath, "【林智编】审改报告[" & Date.Now.ToString("yyyy-MM-dd") & "].txt")).Contains("【材料的粘度适中，】→【材料的黏度适中，】"), "edit log")
         Await Task.CompletedTask
     End Function
@@ -308,10 +333,15 @@ Module Tests
         Edits().Add(New Dictionary(Of String, String) From {{"findText", "取5mL"}, {"replacedText", "取『5 mL』"}, {"editReason", "单位"}, {"decision", "不改"}, {"suggest", "不核"}})
         Dim text As String = Word().ActiveDocument.Content.Text
         Dim para As Integer = text.IndexOf("2008-2012")
+        Edits().Add(New Dictionary(Of String, String) From {{"findText", "的"}, {"replacedText", "之"}, {"editReason", "文言"}, {"decision", "改"}, {"suggest", "需核"}})
         Word().Selection.SetRange(para, text.IndexOf(vbCr, para) + 1)
+        Word().ActiveDocument.TrackRevisions = True
+        Dim log As String = CStr(Fld("logFilePath")), logged As Integer = File.ReadAllText(log).Length
         Click("btnPasteToDoc")
+        Check(Word().ActiveDocument.TrackRevisions, "track changes, already on, stay on")
+        Check(File.ReadAllText(log).Substring(logged).Contains("需核率：1/5 = 20%"), "an edit found twice counts once in the review rate: " & File.ReadAllText(log).Substring(logged))
         Dim paper As String = Live()
-        Check(paper.Contains("溶液『pH』需控制"), "edit inside the selection applied")
+        Check(paper.Contains("溶液『pH』需控制") AndAlso Not paper.Contains("的含量"), "edits inside the selection applied")
         Check(paper.Contains("材料的粘度适中") AndAlso paper.Contains("分子量"), "edits outside untouched")
         Dim declined As String = File.ReadAllText(Path.Combine(Application.StartupPath, "【林智编】不改记录[270101].txt"))
         Check(declined.Contains("【取5mL】不能改为【取『5 mL』】"), "declined log")
@@ -382,7 +412,10 @@ Module Tests
         onKey.Invoke(box, {New KeyEventArgs(Keys.Enter)})
         Check(C("rtbSentence1").Text.StartsWith("取5mL电解液"), "the cursor paragraph loaded: " & C("rtbSentence1").Text)
         box.Text = "Take 5 mL of the electrolyte."
+        Dim log As String = CStr(Fld("logFilePath")), logged As Integer = File.ReadAllText(log).Length
         onKey.Invoke(box, {New KeyEventArgs(Keys.Enter)})
+        Dim entry As String = File.ReadAllText(log).Substring(logged)
+        Check(entry.Split({"。理由：替换"}, StringSplitOptions.None).Length = 2, "the replacement logged once: " & entry)
         Check(statuses.Contains("已替换"), "replaced: " & String.Join(" | ", statuses))
         Check(Live().Contains("2 实验" & vbLf & "Take 5 mL of the electrolyte.") AndAlso Not Live().Contains("取5mL"), "the paper holds the replacement: " & Live())
         Await Task.Delay(500)
@@ -460,11 +493,65 @@ Module Tests
                   "4.【CO2含量】→【CO₂含量】。理由：下标。决定：〖改〗。建议：〖不核〗。" & vbLf &
                   "5.【锂 电池】→【锂离子电池】。理由：术语。决定：〖改〗。建议：〖需核〗。" & vbLf &
                   "6.【A】→【B】→【C】。理由：两个箭头。决定：〖改〗。建议：〖不核〗。" & vbLf &
-                  "7.【分子量】→【相对分子质量】。理由：术语。建议：〖需核〗。")
+                  "7.【分子量】→【相对分子质量】。理由：术语。建议：〖需核〗。" & vbLf &
+                  "8.【摘要：本文】→【摘要本文】。理由：摘要后删除冒号。决定：〖改〗。建议：〖不核〗。")
         Check(Edits().Count = 2, "two kept: " & String.Join(";", Edits().Select(Function(e) e("findText"))))
         Check(Edits()(0)("findText") = "其它条件" AndAlso Edits()(0)("replacedText") = "『其他』条件" AndAlso Edits()(0)("editReason") = "用词。", "well-formed edit")
         Check(Edits()(1)("findText") = "分子量" AndAlso Edits()(1)("decision") = "改" AndAlso Edits()(1)("suggest") = "需核", "missing decision counts as 改")
-        Check(C("rtbNote1").Text.StartsWith("1.【其它条件】→【『其他』条件】"), "note box rewritten with the kept edits")
+        Dim note As String = C("rtbNote1").Text
+        Check(note.StartsWith("1.【其它条件】→【『其他』条件】。理由：用词。决定：〖改〗。建议：〖不核〗。") AndAlso note.Contains("决定：〖改〗。建议：〖需核〗。"), "note box rewritten with the kept edits, each with its suggestion: " & note)
+        Await Task.CompletedTask
+    End Function
+
+    ' The text rules under the review: ion formulas, difference marks, reply repair, the
+    ' registration's JSON, a reply line without a decision, and edits left as they are.
+    Private Async Function TextRules(phase As Integer) As Task
+        Dim asm = GetType(TorviFenEditor).Assembly
+        Dim module1 As Type = asm.GetType("BelbeRia.Module1")
+        Check(CStr(module1.GetMethod("AutoFormatChemicalFormula").Invoke(Nothing, {"亚硝酸根NO2-"})) = "亚硝酸根NO┌2┐└-┘", "nitrite keeps its subscript")
+        Check(CStr(module1.GetMethod("AddHighlightByCompare").Invoke(Nothing, {"abc", "abbc"})) = "a『bbc』", "an inserted repeat is marked")
+        Check(CStr(Run("TryFixJson", "{""a"":1")) = "" AndAlso CStr(Run("TryFixJson", "x)y(z")) = "", "unmatched braces or brackets give an empty string")
+        Dim register As Type = asm.GetType("BelbeRia.RegisterHelper")
+        Dim escape = register.GetMethod("EscapeJson", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Check(CStr(escape.Invoke(Nothing, {"中文" & vbTab & "期刊"})) = "中文\u0009期刊", "a tab is escaped in the registration")
+        Dim extract = register.GetMethod("ExtractStringValue", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Check(CStr(extract.Invoke(Nothing, {"{""message"":""邮箱\""a\""已注册\u3002"",""code"":1}", "message"})) = "邮箱""a""已注册。", "escaped quotes and unicode in a reply")
+        C("rtbNote1").Text = "1.【分子量】→【相对分子质量】。理由：术语。"
+        Run("ExtractEdits")
+        Check(Edits().Count = 1 AndAlso Edits()(0)("decision") = "", "a line without a decision is kept")
+        C("rtbSentence1").Text = "The viscosity is fine, the viscosity stable."
+        Edits().Clear()
+        Edits().Add(New Dictionary(Of String, String) From {{"findText", "viscosity"}, {"replacedText", "v"}, {"decision", "待定"}, {"suggest", "需核"}, {"HLText", ""}})
+        Run("ApplyEdits")
+        Check(C("rtbReplace1").Text.StartsWith("The viscosity is fine, the viscosity stable."), "an undecided edit leaves the text as it is")
+        Await Task.CompletedTask
+    End Function
+
+    ' The paper's abstract, keywords and section headings are found paragraph by paragraph.
+    Private Async Function PaperInfoIsReadByParagraph(phase As Integer) As Task
+        Run("ExtractTitles")
+        Run("ExtractAbstracts")
+        Run("ExtractKeywords")
+        SetFld("sectionTitles", New List(Of String))
+        Run("ExtractSectionTitles")
+        Check(CStr(Fld("chineseTitle")) = "锂离子电池正极材料的制备与性能研究", "title: " & CStr(Fld("chineseTitle")))
+        Check(CStr(Fld("chineseAbstract")).StartsWith("本文研究了") AndAlso CStr(Fld("chineseKeywords")) = "锂离子电池；正极材料；磷酸铁锂", "abstract and keywords")
+        Check(String.Join("|", CType(Fld("sectionTitles"), List(Of String))) = "1 引言|2 实验|3 结论", "section headings: " & String.Join("|", CType(Fld("sectionTitles"), List(Of String))))
+        Await Task.CompletedTask
+    End Function
+
+    ' Each edit's replacement is highlighted and commented inside the selected passage only.
+    Private Async Function ReplacementsAreHighlightedInTheSelection(phase As Integer) As Task
+        Edits().Clear()
+        Edits().Add(New Dictionary(Of String, String) From {{"replacedText", "的"}, {"editReason", "用词"}, {"decision", "改"}})
+        Edits().Add(New Dictionary(Of String, String) From {{"replacedText", "电解液"}, {"editReason", "术语"}, {"decision", "改"}})
+        Dim text As String = Word().ActiveDocument.Content.Text
+        Dim para As Integer = text.IndexOf("2008-2012")
+        Word().Selection.SetRange(para, text.IndexOf(vbCr, para) + 1)
+        Run("HighlightReplaced")
+        Dim paper As String = Live()
+        Check(paper.Contains("『电解液』中") AndAlso paper.Contains("『的』含量"), "both edits highlighted in the passage: " & paper)
+        Check(paper.Contains("该材料的粘度") AndAlso paper.Contains("取5mL电解液"), "nothing after the passage: " & paper)
         Await Task.CompletedTask
     End Function
 End Module
