@@ -334,13 +334,7 @@ Partial Public Class TorviFenEditor
         End If
         Dim logEntryContent As String = "【" & originalText & "】→【" & aiReply & "】。理由：" & NoteStr & vbCrLf
         ' The entry is written once, whichever of its parts are empty.
-        If originalText <> "" And aiReply <> "" Then
-            File.AppendAllText(logFilePath, logEntryContent)
-        ElseIf NoteStr = "" Then
-            File.AppendAllText(logFilePath, logEntryContent)
-        Else
-            File.AppendAllText(logFilePath, logEntryContent)
-        End If
+        File.AppendAllText(logFilePath, logEntryContent)
 
     End Sub
     Private Sub declined_LogEntry(ByVal AI_Eidit As String)
