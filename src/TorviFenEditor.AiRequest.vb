@@ -121,9 +121,9 @@ Partial Public Class TorviFenEditor
                                             If message IsNot Nothing AndAlso message.ContainsKey("content") Then
                                                 Dim appender As New ContentAppender()
                                                 appender.Owner = Me
-                                                appender.Content3 = message("content").ToString()
+                                                appender.Content = message("content").ToString()
                                                 ' Empty content is not appended.
-                                                If Not String.IsNullOrEmpty(appender.Content3) Then
+                                                If Not String.IsNullOrEmpty(appender.Content) Then
                                                     Display.Invoke(New VoidAction(AddressOf appender.AppendContent))
                                                 End If
                                             End If
@@ -199,11 +199,11 @@ Partial Public Class TorviFenEditor
     ''' Display receives it.
     ''' </summary>
     Friend NotInheritable Class ContentAppender
-        Public Content3 As String
+        Public Content As String
         Public Owner As AiRequest
 
         Friend Sub AppendContent()
-            Owner.Display.AppendText(Content3)
+            Owner.Display.AppendText(Content)
             Owner.Display.ScrollToCaret()
         End Sub
     End Class

@@ -31,10 +31,10 @@ Partial Public Class TorviFenEditor
         End If
 
         '获取选中的内容
-        Dim activeWindow As Object = wordApp.Selection
+        Dim selection As Object = wordApp.Selection
         ' Duplicate keeps these bounds fixed while later Select calls move the live selection, so
         ' every InRange check compares against the original selection.
-        Dim selectedRange As Object = activeWindow.Range.Duplicate
+        Dim selectedRange As Object = selection.Range.Duplicate
 
         ToggleRevision(True)
 

@@ -13,7 +13,7 @@ Partial Public Class TorviFenEditor
         Await Task.Run(
         Sub()
             ' 内部调用 ProcessSegmentsWithAIOptimized
-            ProcessSegmentsWithAIOptimized(content, rtb, checkedButton.InputAPI, checkedButton.OutputAPI)
+            ProcessSegmentsWithAIOptimized(content, rtb, currentApi.InputAPI, currentApi.OutputAPI)
         End Sub)
     End Function
 

@@ -30,12 +30,12 @@ Partial Public Class TorviFenEditor
                 Dim targetRange = rng.Document.Range(rng.Start + position, rng.Start + position + formulaText.Length)
                 For Each formatRule In rule.Value
                     Dim startIndex As Integer = formatRule.Item1
-                    Dim endIndex As Integer = formatRule.Item2
+                    Dim formatLength As Integer = formatRule.Item2
                     Dim subOrSuper As String = formatRule.Item3
 
-                    ' Item2 is a length, not an end index. With rule (2,1,"sub") and "CO2" found
+                    ' Item2 is the length formatted. With rule (2,1,"sub") and "CO2" found
                     ' at offset 10, only the "2" at offsets 12–13 is formatted.
-                    Dim formatRange = rng.Document.Range(targetRange.Start + startIndex, targetRange.Start + startIndex + endIndex)
+                    Dim formatRange = rng.Document.Range(targetRange.Start + startIndex, targetRange.Start + startIndex + formatLength)
                     ' Both flags are written on every pass, so the two styles stay exclusive. An
                     ' Item3 other than "sub" or "super" clears both.
                     formatRange.Font.Subscript = If(subOrSuper = "sub", True, False)
@@ -74,15 +74,15 @@ Partial Public Class TorviFenEditor
         '处理化学式中的上下标，规则3：1.同时出现一个英文字母和多个数字，则后面接着的数字作下标处理。
         Dim Rule3Matches As MatchCollection = Regex.Matches(rngTxt, "(?<=[A-Za-z])(\d+)|([\+-]+)", RegexOptions.IgnoreCase)
         For Each chemMatch As Match In Rule3Matches
-            Dim helpR = rng.Document.Range(rng.Start + chemMatch.Index, rng.Start + chemMatch.Index + chemMatch.Length)
+            Dim matchRange = rng.Document.Range(rng.Start + chemMatch.Index, rng.Start + chemMatch.Index + chemMatch.Length)
 
             ' The pattern also matches runs of + and -. Those are only highlighted; only pure
             ' digit runs are subscripted.
             If chemMatch.Value.All(Function(c) Char.IsDigit(c)) Then
                 '如果只有数字，设置为下标
-                helpR.Font.Subscript = True
+                matchRange.Font.Subscript = True
             End If
-            helpR.HighlightColorIndex = WdColorIndex.wdTurquoise
+            matchRange.HighlightColorIndex = WdColorIndex.wdTurquoise
 
         Next
 

@@ -409,7 +409,7 @@ Partial Public Class TorviFenEditor
         isDragging = False
     End Sub
 
-    Private Sub Torvifeneditor_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub TorviFenEditor_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' Ctrl+Shift+S captures the window, and Escape closes the form.
         If e.Control AndAlso e.Shift AndAlso e.KeyCode = Keys.S Then
             CaptureWindowToClipboard()

@@ -434,7 +434,7 @@ ShowFailed:
         Return result
     End Function
 
-    Private Sub web1_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles PageBrowser.DocumentCompleted
+    Private Sub PageBrowser_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles PageBrowser.DocumentCompleted
         Try
             ' Document or Body may not exist yet, which is why any error here is ignored.
             PageBrowser.Document.Body.Style = "overflow: auto;"  '滚动条

@@ -12,7 +12,7 @@ Partial Public Class TorviFenEditor
     End Class
 
     ''' <summary>The API pair in use: where the requests go and the key they carry.</summary>
-    Private ReadOnly Property checkedButton As (InputAPI As String, OutputAPI As String)
+    Private ReadOnly Property currentApi As (InputAPI As String, OutputAPI As String)
         Get
             Return (apiUrl, apiKey)
         End Get

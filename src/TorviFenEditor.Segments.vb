@@ -132,7 +132,7 @@ Partial Public Class TorviFenEditor
         End If
 
         Dim pieces As New List(Of String)()
-        Dim maxChars As Integer = 1000
+        Dim maxWords As Integer = 1000
         Dim sb As New System.Text.StringBuilder()
         Dim currentWordCount As Integer = 0
 
@@ -143,7 +143,7 @@ Partial Public Class TorviFenEditor
             ' A paragraph is added to the current piece unless that would pass the 1000-word
             ' limit. A single paragraph over the limit still forms its own piece, because a flush
             ' only happens when sb is non-empty.
-            If currentWordCount + paraWordCount > maxChars AndAlso sb.Length > 0 Then
+            If currentWordCount + paraWordCount > maxWords AndAlso sb.Length > 0 Then
                 pieces.Add(sb.ToString())
                 sb.Clear()
                 currentWordCount = 0
@@ -158,16 +158,16 @@ Partial Public Class TorviFenEditor
             pieces.Add(sb.ToString())
         End If
 
-        For Each cpiece As String In pieces
-            SegmentsList.Add(New DocumentSegment() With {.Content = cpiece})
+        For Each piece As String In pieces
+            SegmentsList.Add(New DocumentSegment() With {.Content = piece})
             Application.DoEvents()
         Next
 
         If SegmentsList.Count > 0 Then
-            Dim dpiece As String = SegmentsList(0).Content
+            Dim firstPiece As String = SegmentsList(0).Content
             ' FirstLine is the first non-empty line with invalid file-name characters removed, cut
             ' to 50 characters plus "…".
-            FirstLine = dpiece.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+            FirstLine = firstPiece.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
 
             Dim invalidChars = IO.Path.GetInvalidFileNameChars()
             For Each c In invalidChars
@@ -372,11 +372,11 @@ Partial Public Class TorviFenEditor
         SetToolTip("下一批", btnSkip)
     End Sub
 
-    Private Sub btnPasteToWps_MouseHover(sender As Object, e As EventArgs) Handles btnPasteToDoc.MouseHover
+    Private Sub btnPasteToDoc_MouseHover(sender As Object, e As EventArgs) Handles btnPasteToDoc.MouseHover
         btnPasteToDoc.Cursor = WinForms.Cursors.Hand
     End Sub
 
-    Private Sub btnPasteToWps_MouseMove(sender As Object, e As MouseEventArgs) Handles btnPasteToDoc.MouseMove
+    Private Sub btnPasteToDoc_MouseMove(sender As Object, e As MouseEventArgs) Handles btnPasteToDoc.MouseMove
         SetToolTip("替换", btnPasteToDoc)
     End Sub
 

@@ -169,11 +169,11 @@ Partial Public Class TorviFenEditor
         lblTitleEN.Text = softNameEN & softVersion
         lblTitleCN.Text = softNote
 
-        Dim PrimaryScreen2 As Rectangle = Screen.PrimaryScreen.WorkingArea
-        Dim LocationX As Integer = PrimaryScreen2.Right - Me.Width
+        Dim workingArea As Rectangle = Screen.PrimaryScreen.WorkingArea
+        Dim LocationX As Integer = workingArea.Right - Me.Width
         ' This is integer division. A work-area bottom of 1040 and a height of 255 give 785 \ 2 -
         ' 50 = 342.
-        Dim LocationY As Integer = (PrimaryScreen2.Bottom - Me.Height) \ 2 - 50
+        Dim LocationY As Integer = (workingArea.Bottom - Me.Height) \ 2 - 50
         Me.Location = New Point(LocationX, LocationY)
         systemPrompt = GetSystemPromptByRole()
 
@@ -257,12 +257,12 @@ Partial Public Class TorviFenEditor
     End Sub
 
     Private Sub WriteLog()
-        Dim AI_Eidit_declined As String = ""
-        Dim AI_Eidit As String = ""
-        Dim AI_Eidit_Can As Integer = 0
-        Dim AI_Eidit_No As Integer = 0
-        Dim AI_Eidit_Decline As Double
-        Dim AI_Eidit_Decline_Status As String
+        Dim AI_Edit_declined As String = ""
+        Dim AI_Edit As String = ""
+        Dim AI_Edit_Can As Integer = 0
+        Dim AI_Edit_No As Integer = 0
+        Dim AI_Edit_Decline As Double
+        Dim AI_Edit_Decline_Status As String
         ' 遍历每个编辑建议，并根据用户的操作更新文档
         For Each edit As Dictionary(Of String, String) In edits
             ' Each edit needs the keys findText, replacedText, editReason, decision and suggest,
@@ -273,30 +273,30 @@ Partial Public Class TorviFenEditor
             Dim userDecision As String = edit("decision")
             Dim userSuggest As String = edit("suggest")
             ' Edits whose cleaned suggestion equals the original are not counted as declined.
-            Dim tf As Boolean = (originalText = ClearSymbol(suggestedText))
-            If userDecision = "不改" And tf = False Then
-                AI_Eidit_No += 1
-                AI_Eidit_declined = AI_Eidit_declined & AI_Eidit_No & ". " & "【" & originalText & "】不用改为【" & ClearSymbol(suggestedText) & "】" & vbCrLf
+            Dim isUnchanged As Boolean = (originalText = ClearSymbol(suggestedText))
+            If userDecision = "不改" And isUnchanged = False Then
+                AI_Edit_No += 1
+                AI_Edit_declined = AI_Edit_declined & AI_Edit_No & ". " & "【" & originalText & "】不用改为【" & ClearSymbol(suggestedText) & "】" & vbCrLf
             End If
             ' Both "改" and "可改" count as accepted.
             If userDecision = "改" Or userDecision = "可改" Then
-                AI_Eidit_Can += 1
-                AI_Eidit = AI_Eidit & AI_Eidit_Can & ". " & "【" & originalText & "】→【" & ClearSymbol(suggestedText) & "】。理由：" & editReason & "。" & "决定：" & userDecision & "。"
+                AI_Edit_Can += 1
+                AI_Edit = AI_Edit & AI_Edit_Can & ". " & "【" & originalText & "】→【" & ClearSymbol(suggestedText) & "】。理由：" & editReason & "。" & "决定：" & userDecision & "。"
                 If userSuggest = "需核" Then
-                    AI_Eidit += "建议：需人工审核。"
+                    AI_Edit += "建议：需人工审核。"
                 End If
-                AI_Eidit += vbCrLf
+                AI_Edit += vbCrLf
             End If
         Next
         ' "/" yields a Double, so 3 declined of 8 gives 37.5. With no edits, 0/0 gives NaN and no
         ' exception.
-        AI_Eidit_Decline = Math.Round((AI_Eidit_No / edits.Count) * 100, 1)
-        AI_Eidit_Decline_Status = "不改率：" & AI_Eidit_No & "/" & edits.Count & " = " & AI_Eidit_Decline & "%"
+        AI_Edit_Decline = Math.Round((AI_Edit_No / edits.Count) * 100, 1)
+        AI_Edit_Decline_Status = "不改率：" & AI_Edit_No & "/" & edits.Count & " = " & AI_Edit_Decline & "%"
 
         appName = "【林智编】不改记录[" & softID & "]"  '某时修改日志
         declinedLogFilePath = System.IO.Path.Combine(Application.StartupPath, appName & ".txt")
 
-        AI_Eidit_declined = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit_declined & vbCrLf
+        AI_Edit_declined = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Edit_Decline_Status & vbCrLf & AI_Edit_declined & vbCrLf
 
         ' 将日志记录到文件
         If File.Exists(declinedLogFilePath) Then
@@ -307,12 +307,12 @@ Partial Public Class TorviFenEditor
             File.Create(declinedLogFilePath).Close()
         End If
 
-        File.AppendAllText(declinedLogFilePath, AI_Eidit_declined)
+        File.AppendAllText(declinedLogFilePath, AI_Edit_declined)
 
         appName = "【林智编】审改报告[" & DateTime.Now().ToString("yyyy-MM-dd") & "]"  '某时修改日志
         logFilePath = System.IO.Path.Combine(Application.StartupPath, appName & ".txt")
 
-        AI_Eidit = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Eidit_Decline_Status & vbCrLf & AI_Eidit & vbCrLf
+        AI_Edit = "批号[" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss") & "]" & "  " & AI_Edit_Decline_Status & vbCrLf & AI_Edit & vbCrLf
         ' 将日志记录到文件
         If File.Exists(logFilePath) Then
             File.AppendAllText(logFilePath, Environment.NewLine)
@@ -320,7 +320,7 @@ Partial Public Class TorviFenEditor
             File.Create(logFilePath).Close()
         End If
 
-        File.AppendAllText(logFilePath, AI_Eidit)
+        File.AppendAllText(logFilePath, AI_Edit)
 
 
     End Sub
@@ -337,14 +337,14 @@ Partial Public Class TorviFenEditor
         File.AppendAllText(logFilePath, logEntryContent)
 
     End Sub
-    Private Sub declined_LogEntry(ByVal AI_Eidit As String)
+    Private Sub declined_LogEntry(ByVal AI_Edit As String)
         On Error Resume Next
         If File.Exists(declinedLogFilePath) Then
             File.AppendAllText(declinedLogFilePath, Environment.NewLine)
         Else
             File.Create(declinedLogFilePath).Close()
         End If
-        File.AppendAllText(declinedLogFilePath, AI_Eidit)
+        File.AppendAllText(declinedLogFilePath, AI_Edit)
 
     End Sub
     Private Sub InitializeSettings()

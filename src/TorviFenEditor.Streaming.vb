@@ -100,10 +100,9 @@ Partial Public Class TorviFenEditor
 
                         ' 尝试解析最终的 usage 统计
                         Try
-                            Dim serializer2 As New System.Web.Script.Serialization.JavaScriptSerializer()
-                            Dim obj2 As Dictionary(Of String, Object) = serializer2.Deserialize(Of Dictionary(Of String, Object))(jsonData)
-                            If obj2 IsNot Nothing AndAlso obj2.ContainsKey("usage") Then
-                                Dim usageObj As Dictionary(Of String, Object) = TryCast(obj2("usage"), Dictionary(Of String, Object))
+                            Dim chunk As Dictionary(Of String, Object) = serializer.Deserialize(Of Dictionary(Of String, Object))(jsonData)
+                            If chunk IsNot Nothing AndAlso chunk.ContainsKey("usage") Then
+                                Dim usageObj As Dictionary(Of String, Object) = TryCast(chunk("usage"), Dictionary(Of String, Object))
                                 If usageObj IsNot Nothing AndAlso usageObj.ContainsKey("total_tokens") Then
                                     ' The number may arrive as Integer or Decimal, so it goes
                                     ' through Double first. A later usage chunk overwrites an
@@ -471,8 +470,8 @@ Partial Public Class TorviFenEditor
         edits.Clear() ' 清空之前的修改记录
         ' In VB "\n" and "\r" are the two-character texts, not escapes, so a line is also broken
         ' wherever the reply contains a literal backslash-n or backslash-r.
-        Dim edits2 = rtbNote1.Text.Split({vbCrLf, vbLf, "\n", "\r"}, StringSplitOptions.None)
-        For Each edit In edits2
+        Dim lines = rtbNote1.Text.Split({vbCrLf, vbLf, "\n", "\r"}, StringSplitOptions.None)
+        For Each edit In lines
             ' The expected line format is 【find】→【replace】。理由：…决定：〖…〗建议：〖…〗. Lines with more than
             ' one → give more than two parts and are dropped.
             If edit.Contains("→") AndAlso edit.Contains("。理由：") Then
@@ -499,7 +498,7 @@ Partial Public Class TorviFenEditor
                     ' the replacement has no superscript or subscript, and the found text has no
                     ' space between Han characters.
                     If decision <> "不改" AndAlso findText <> replaceText AndAlso Not hasScript AndAlso Not ChineseCharsHaveSpace(findText) Then
-                        Edits.Add(New Dictionary(Of String, String) From {
+                        edits.Add(New Dictionary(Of String, String) From {
                         {"findText", findText},
                         {"replacedText", replaceText},
                         {"editReason", editReason},
@@ -521,7 +520,7 @@ Partial Public Class TorviFenEditor
     ''' </summary>
     Private Sub ExtractEditsProof()
 
-        Edits.Clear() ' 清空之前的修改记录
+        edits.Clear() ' 清空之前的修改记录
         Dim text As String = rtbNote1.Text
         Dim decisionCount As Integer = 0
         Dim findText As String = ""
