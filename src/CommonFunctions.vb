@@ -54,7 +54,6 @@ Module CommonFunctions
         Dim endInd As Integer
         Dim ssInd As Integer
         Dim ssEndInd As Integer
-        Dim splitStr0 As String = originalStr
 
         ' Returns "" when either marker is missing.
         If startInd = -1 Then Return ""

@@ -116,7 +116,7 @@ Partial Public Class TorviFenEditor
         End If
 
         ' 将选区折叠到末尾
-        wordApp.Selection.Collapse(Direction:=0) ' 0 表示 wdCollapseEnd
+        wordApp.Selection.Collapse(Direction:=wdCollapseEnd)
     End Sub
 
     Private Sub EditDocEx(fromStart As Boolean)

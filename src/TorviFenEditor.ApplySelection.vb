@@ -112,7 +112,7 @@ Partial Public Class TorviFenEditor
 
                 ' Without collapsing past the replaced text, the next Execute would find the same
                 ' spot again.
-                rangeToUse.Collapse(0) ' wdCollapseEnd = 0   '关键用法：range.Collapse(wdCollapseEnd) ' 将范围折叠到尾部并开始下一轮
+                rangeToUse.Collapse(wdCollapseEnd) '关键用法：range.Collapse(wdCollapseEnd) ' 将范围折叠到尾部并开始下一轮
 
             Loop  '逐个 windows 匹配文字
 
@@ -134,9 +134,9 @@ Partial Public Class TorviFenEditor
         UpdateStatus("选中区内 替换+高亮+批注 已全部完成！", "DarkGray") '稍纵即逝
 
         Try  '保险起见光标回首
-            wordApp.Selection.Collapse(0)  ' 0 表示将选区折叠到末尾
-            wordApp.Selection.MoveEnd(Unit:=4, Count:=1) ' 先扩展选区到 1 个段落
-            wordApp.Selection.Collapse(0)  ' 折叠到末尾
+            wordApp.Selection.Collapse(wdCollapseEnd)  ' 将选区折叠到末尾
+            wordApp.Selection.MoveEnd(Unit:=wdParagraph, Count:=1) ' 先扩展选区到 1 个段落
+            wordApp.Selection.Collapse(wdCollapseEnd)  ' 折叠到末尾
         Catch ex As Exception ' 你可以选择输出错误或不执行任何操作
         End Try
 

@@ -752,7 +752,7 @@ Partial Public Class TorviFenEditor
 
             Dim segment As String = articleSegments(currentSendIndex)
 
-            UpdateStatus("✅ 已拆成" & SegmentsList.Count & "片段，约等" & SegmentsList.Count * SWP_NOACTIVATE & "秒。", "Green")
+            UpdateStatus("✅ 已拆成" & SegmentsList.Count & "片段，约等" & SegmentsList.Count * 16 & "秒。", "Green")
 
             SendToAI(segment) ' ✅ 发送当前段落
             currentSendIndex += 1

@@ -471,10 +471,10 @@ Partial Public Class TorviFenEditor
             ' 检查所获取的段落范围是否有效（即，结束位置是否大于起始位置）
             If sentenceEnd - sentenceStart <= 1 Then
                 ' 如果当前段落范围无效，移动光标到下一段并重新获取段落
-                currentSelection.Move(4, 1)
-                ' Collapse(1) collapses to the start, so the retry reads the paragraph the cursor
+                currentSelection.Move(wdParagraph, 1)
+                ' Collapsing to the start, so the retry reads the paragraph the cursor
                 ' just moved into.
-                currentSelection.Collapse(1)
+                currentSelection.Collapse(wdCollapseStart)
                 SelectCurrentParagraph() ' 递归调用自身来获取新的段落范围
             End If
 
@@ -513,9 +513,9 @@ Partial Public Class TorviFenEditor
     Private Sub ReadCurrentParagraph()
         Try
             Dim tmp As Long = currentSelection.End ' 增强Selection逻辑，避免选择分栏符 ChrW(13) 
-            currentSelection.Collapse(1)
+            currentSelection.Collapse(wdCollapseStart)
             ' 将起始点移到最接近的段落标记前
-            currentSelection.MoveStart(4, 0)
+            currentSelection.MoveStart(wdParagraph, 0)
 
             ' 检查选择区域是否需要进一步缩小
             sentenceStart = currentSelection.Start
@@ -534,9 +534,9 @@ Partial Public Class TorviFenEditor
                 UpdateStatus("当前段落已加载", "Green")
 
             Else
-                ' Unit 4 is wdParagraph; this path extends the selection but loads no text into
+                ' This path extends the selection but loads no text into
                 ' the boxes.
-                currentSelection.MoveEnd(4, 1) ' wdParagraph = 4 找到一个段落结束 符 ChrW(13)，自动选中段落文本
+                currentSelection.MoveEnd(wdParagraph, 1) ' 找到一个段落结束 符 ChrW(13)，自动选中段落文本
                 UpdateStatus("未找到段落结束符，已选择部分文本", "Blue")
             End If
 

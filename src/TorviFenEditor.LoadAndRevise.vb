@@ -77,9 +77,9 @@ Partial Public Class TorviFenEditor
                     ' 出错时忽略
                 End Try
 
-                ' 0 collapses to the end of the hit, so the next Execute searches after it instead
+                ' Collapsing to the end of the hit, so the next Execute searches after it instead
                 ' of finding the same text again.
-                keywordRange.Collapse(0)
+                keywordRange.Collapse(wdCollapseEnd)
                 keywordRange.Find.Execute()
             End While
         Next

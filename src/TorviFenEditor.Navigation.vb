@@ -127,9 +127,9 @@ Partial Public Class TorviFenEditor
     ' 新增：跳到上一段
     Private Sub MoveToPreviousParagraph()
         Try
-            ' Unit 4 is a paragraph, so -1 moves back one paragraph.
-            currentSelection.Move(4, -1) ' 向前移动一个段落
-            currentSelection.Collapse(1) ' 将光标移动到段落开头
+            ' -1 moves back one paragraph.
+            currentSelection.Move(wdParagraph, -1) ' 向前移动一个段落
+            currentSelection.Collapse(wdCollapseStart) ' 将光标移动到段落开头
             ReadCurrentParagraphFromCursor()
         Catch ex As Exception
             UpdateStatus("无法移动到上一段: " & ex.Message, "Red")
@@ -138,8 +138,8 @@ Partial Public Class TorviFenEditor
 
     Private Sub MoveToNextParagraph()
         Try
-            currentSelection.Move(4, 1) ' 向后移动一个段落
-            currentSelection.Collapse(1)
+            currentSelection.Move(wdParagraph, 1) ' 向后移动一个段落
+            currentSelection.Collapse(wdCollapseStart)
             ReadNextSentence()
         Catch ex As Exception
             UpdateStatus("无法移动到下一段: " & ex.Message, "Blue")
@@ -168,7 +168,7 @@ Partial Public Class TorviFenEditor
                 rtbReplace1.SelectAll()
                 rtbReplace1.SelectionStart = 0
             Else
-                currentSelection.MoveEnd(4, 1)
+                currentSelection.MoveEnd(wdParagraph, 1)
                 rtbSentence1.Text = currentSelection.Text.Trim
                 rtbReplace1.Text = ""
                 UpdateStatus("未找到句子结束符，已选择段落", "Blue")
@@ -253,7 +253,7 @@ Partial Public Class TorviFenEditor
             currentSelection.SetRange(startPos, startPos)
             ' With no terminator found, the range is one character long, so sentenceEnd is
             ' startPos + 1.
-            currentSelection.MoveEnd(1, 1)
+            currentSelection.MoveEnd(wdCharacter, 1)
             sentenceEnd = currentSelection.End
         End If
 
@@ -309,8 +309,8 @@ Partial Public Class TorviFenEditor
                 ' offset 5 and sentenceEnd 30.
                 offset = rtbReplace1.Text.Length - (sentenceEnd - sentenceStart)
                 sentenceEnd = sentenceStart + rtbReplace1.Text.Length
-                ' Collapse(0) collapses to the end of the pasted range.
-                currentSelection.Collapse(0)
+                ' Collapsing to the end of the pasted range.
+                currentSelection.Collapse(wdCollapseEnd)
 
                 ' 确保 Selection 使用更新后的 sentenceEnd 值
                 currentSelection.Start = sentenceEnd
@@ -512,8 +512,7 @@ Partial Public Class TorviFenEditor
 
 
     Private Sub SetToolTip(tipStr As String, control As System.Windows.Forms.Control)
-        Dim tips = tipStr
-        ToolTip1.SetToolTip(control, tips)
+        ToolTip1.SetToolTip(control, tipStr)
     End Sub
     ''' <summary>
     ''' The note box is cleared whenever the original text changes, including when a new paragraph

@@ -71,10 +71,8 @@ Partial Public Class TorviFenEditor
             ' cannot be changed afterwards.
             request.ContentLength = data.Length
 
-            Using requestStream__1 As New MemoryStream(), requestStream__2 As Stream = request.GetRequestStream()
-                requestStream__1.Write(data, 0, data.Length)
-                requestStream__1.Position = 0
-                requestStream__1.CopyTo(requestStream__2)
+            Using requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(data, 0, data.Length)
             End Using
 
             Using response As WebResponse = request.GetResponse()
@@ -212,7 +210,7 @@ Partial Public Class TorviFenEditor
                 Dim previousEnd As Long = currentSelection.End
                 ' Extends the selection end by one paragraph. If End did not move, the document
                 ' has ended.
-                currentSelection.MoveEnd(4, 1)
+                currentSelection.MoveEnd(wdParagraph, 1)
                 If currentSelection.End = previousEnd Then
                     isEndofDoc = True
                     Exit Do

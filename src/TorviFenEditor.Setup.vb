@@ -142,10 +142,10 @@ Partial Public Class TorviFenEditor
 
         ' This call is required by the designer.
         InitializeComponent()
-        ' HWND_TOPMOST (-1) with flags 19 (SWP_NOSIZE | SWP_NOMOVE | SWP_NOACTIVATE) keeps the
+        ' HWND_TOPMOST with SWP_NOSIZE, SWP_NOMOVE and SWP_NOACTIVATE keeps the
         ' window above others without moving, resizing or focusing it. Reading Me.Handle creates
         ' the window handle first.
-        Dim result As Boolean = SetWindowPos(Me.Handle, New IntPtr(-1), 0, 0, 0, 0, 19)
+        Dim result As Boolean = SetWindowPos(Me.Handle, New IntPtr(HWND_TOPMOST), 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE)
         If Not result Then
             MessageBox.Show("无法设置窗口为置顶。")
         End If

@@ -70,11 +70,8 @@ Partial Public Class TorviFenEditor
                 request.Timeout = 300000 ' 5分钟超时
                 request.ReadWriteTimeout = 300000
 
-                ' 构建DeepSeek API请求（使用JSON字符串）
-                Dim requestBuilder As String = jsonRequestData
-
                 ' 将请求内容写入请求流
-                Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(requestBuilder)
+                Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(jsonRequestData)
                 ' This must be the UTF-8 byte count, not the string length. A Chinese character
                 ' takes 3 bytes.
                 request.ContentLength = data.Length

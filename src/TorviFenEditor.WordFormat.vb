@@ -40,8 +40,8 @@ Partial Public Class TorviFenEditor
             Dim take As Integer = Math.Min(220, replText.Length - pos)
             Dim piece As String = replText.Substring(pos, take)
             mark.InsertAfter(piece)
-            ' Collapse(0) moves mark to its end, so the next piece follows the previous one.
-            mark.Collapse(0)
+            ' Collapsing to the end moves mark to its end, so the next piece follows the previous one.
+            mark.Collapse(wdCollapseEnd)
             pos += take
         End While
 
