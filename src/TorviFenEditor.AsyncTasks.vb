@@ -114,9 +114,9 @@ Partial Public Class TorviFenEditor
     End Sub
 
     Private Async Sub SaveWebPageToPng(FileNm As String)
-        ' ✅ 保存当前滚动偏移
+        ' 保存当前滚动偏移
 
-        ' ✅ 保存 Panel/Form 的位置高度偏移
+        ' 保存 Panel/Form 的位置高度偏移
         Dim originalHeight As Integer = PageBrowser.Height
         ' These values are captured before Try so that Finally can restore them even when a
         ' step fails.
@@ -152,7 +152,7 @@ Partial Public Class TorviFenEditor
             End If
 
             Await WaitForPageReady()
-            ' ✅ 设置 PageBrowser 高度为完整内容高度
+            ' 设置 PageBrowser 高度为完整内容高度
             Dim fullHeight As Integer = GetWebPageFullHeight()
             ' The browser is never shrunk, so heightDiff is zero or positive.
             If fullHeight < originalHeight Then fullHeight = originalHeight
@@ -167,27 +167,27 @@ Partial Public Class TorviFenEditor
             ' is raised by 1800 so its bottom edge stays in place.
             heightDiff = fullHeight - originalHeight      ' 计算高度差
 
-            ' ✅ 同时升高 Panel2 和 Form 的高度
+            ' 同时升高 Panel2 和 Form 的高度
             Panel2.Height = PageBrowser.Height + 10               ' 可视具体添加量
             Me.Height = PageBrowser.Height + 15                   ' 窗体也适度调整
 
-            ' ✅ 上调 Top：往上移，使底部锚定不动、顶部往上伸展
+            ' 上调 Top：往上移，使底部锚定不动、顶部往上伸展
             Me.Top = originalTop - heightDiff
 
-            ' ✅ 等待布局刷新
+            ' 等待布局刷新
             Await Task.Delay(200)
             Application.DoEvents()
 
-            ' ✅ 截图区域前，先滚动页面到顶部！
+            ' 截图区域前，先滚动页面到顶部！
             If PageBrowser.Document IsNot Nothing AndAlso PageBrowser.Document.Body IsNot Nothing Then
                 PageBrowser.Document.Body.ScrollTop = 0
             End If
 
-            ' ✅ 等待滚动生效
+            ' 等待滚动生效
             Await Task.Delay(100)
 
 
-            ' ✅ 创建图像
+            ' 创建图像
             Using bmp As New Bitmap(PageBrowser.Width, PageBrowser.Height)
                 Using g As Graphics = Graphics.FromImage(bmp)
                     g.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
@@ -219,12 +219,12 @@ Partial Public Class TorviFenEditor
             MessageBox.Show($"保存失败:{vbCrLf}{ex.Message}", "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
 
-            ' ✅ 无论成功或出错，都恢复原来的控件尺寸与窗体布局
+            ' 无论成功或出错，都恢复原来的控件尺寸与窗体布局
             PageBrowser.Height = originalHeight
             Me.Height = originalFormHeight
             Panel2.Height = originalPanel2Height
             Me.Top = originalTop
-            ' ✅ 恢复原来滚动高度
+            ' 恢复原来滚动高度
             If PageBrowser.Document IsNot Nothing AndAlso PageBrowser.Document.Body IsNot Nothing Then
                 PageBrowser.Document.Body.ScrollTop = originalScrollTop
             End If
@@ -243,7 +243,7 @@ Partial Public Class TorviFenEditor
             Application.DoEvents()
         Loop
 
-        ' ✅ 额外缓冲时间，确保动态内容加载完
+        ' 额外缓冲时间，确保动态内容加载完
         Await Task.Delay(300)
     End Function
 

@@ -5,10 +5,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class TorviFenEditor
     Inherits Form
 
-    '发送批次（每5段算1批次）
-
-    ' 在类的成员变量区域添加以下字段
-
     Public Class EditRecord
         Public Property Original As String
         Public Property Modified As String
@@ -407,7 +403,7 @@ Partial Public Class TorviFenEditor
             End Try
         Next
 
-        ' 【新增】缩放网页内容（通过页面脚本设置zoom）
+        ' 缩放网页内容（通过页面脚本设置zoom）
         If PageBrowser IsNot Nothing AndAlso PageBrowser.Document IsNot Nothing AndAlso PageBrowser.Document.Body IsNot Nothing Then
             Try
                 ' 根据缩放比例计算页面缩放值
@@ -610,7 +606,7 @@ Partial Public Class TorviFenEditor
     ''' With no email set, this returns without changing the status text.
     ''' </summary>
     Private Sub GetQuareraAPIKeyFromWeb()
-        ' ✅ 获取用户邮箱和磁盘信息
+        ' 获取用户邮箱和磁盘信息
         Dim userEmail As String = GlobalVariables.Email_User
         Dim thisDisk As String = GlobalVariables.thisDisk
         Dim QuareraAPIkey As String = ""
@@ -619,7 +615,7 @@ Partial Public Class TorviFenEditor
             Return
         End If
 
-        ' ✅ 调用改进后的QuareraKeyInfo.QueryApiKeyDetails函数
+        ' 调用QuareraKeyInfo.QueryApiKeyDetails函数
         lblStatus.Text = "正在查询授权..."
 
         Dim keyDetail As QuareraKeyInfo.KeyDetail = QuareraKeyInfo.QueryApiKeyDetails(userEmail, thisDisk)
@@ -634,7 +630,7 @@ Partial Public Class TorviFenEditor
                 GlobalVariables.QuareraAPIkey = QuareraAPIkey
             End If
         Else
-            ' ❌ 查询失败，显示错误信息
+            ' 查询失败，显示错误信息
             lblStatus.Text = "❌ " & keyDetail.Message
             QuareraAPIkey = "无序列号"
         End If
@@ -647,7 +643,7 @@ Partial Public Class TorviFenEditor
     ''' "success":true and "success": true.
     ''' </summary>
     Private Shared Function ParseJsonToDict(json As String) As Dictionary(Of String, Object)
-        ' ✅ 简单的JSON解析器，提取关键值
+        ' 简单的JSON解析器，提取关键值
         Dim result As New Dictionary(Of String, Object)
 
         Try
@@ -739,7 +735,7 @@ Partial Public Class TorviFenEditor
 
     End Class
     '===============================================
-    ' ✅ 方法2: 逐段发送应答（改进版）
+    ' 逐段发送应答
 
     Private Async Sub SendNextSegment()
         ' Segments go out one at a time with a 1.5-second gap, so 10 segments take at least 15
@@ -754,14 +750,14 @@ Partial Public Class TorviFenEditor
 
             UpdateStatus("✅ 已拆成" & SegmentsList.Count & "片段，约等" & SegmentsList.Count * 16 & "秒。", "Green")
 
-            SendToAI(segment) ' ✅ 发送当前段落
+            SendToAI(segment) ' 发送当前段落
             currentSendIndex += 1
-            Await Task.Delay(1500) ' ✅ 等待1.5秒再发下一段（避免反爬虫或卡顿）
+            Await Task.Delay(1500) ' 等待1.5秒再发下一段（避免反爬虫或卡顿）
 
             ' This call runs only after the Await, so the stack unwinds at each delay and does not
             ' grow with the number of segments. Because this is an Async Sub, an exception goes to
             ' the UI thread rather than back to the caller.
-            SendNextSegment() ' ✅ 递归发送下一段（自动递增 currentSendIndex）
+            SendNextSegment() ' 递归发送下一段（自动递增 currentSendIndex）
         Else
             UpdateStatus("✅ 所有片段AI审校完成！", "Green")
 

@@ -8,12 +8,6 @@ Imports System.Collections.Generic
 Partial Public Class TorviFenEditor
     Inherits System.Windows.Forms.Form
 
-    '审读进度
-
-#Region "初始化"
-
-#End Region
-
 
 #Region "ExtractEdits函数用于从note RichTextBox中提取修改，以执行修改"
     Private Sub ExtractEdits2()

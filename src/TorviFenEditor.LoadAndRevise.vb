@@ -32,7 +32,7 @@ Partial Public Class TorviFenEditor
 
         Dim sel = app.Selection
 
-        ' ✅ 先检查是否选中了文本
+        ' 先检查是否选中了文本
         If sel.Range.Text.Trim = "" Then
             MsgBox("请先选中要处理的部分文本。", MsgBoxStyle.Exclamation)
             Return
@@ -66,7 +66,7 @@ Partial Public Class TorviFenEditor
                 keywordRange.HighlightColorIndex = 7
                 keywordRange.Select()
 
-                ' ✅ 自动添加批注
+                ' 自动添加批注
                 Dim commentText As String = "修改理由：" & editReason & vbCrLf & "决定：" & decision
 
 
@@ -150,7 +150,7 @@ Partial Public Class TorviFenEditor
         For i As Integer = refs.Count - 1 To 0 Step -1
             Dim m As Match = refs(i)
 
-            ' ✅ 使用 sel.Start 偏移，不依赖 sel.Find
+            ' 使用 sel.Start 偏移，不依赖 sel.Find
             Dim r = sel.Document.Range(sel.Start + m.Index, sel.Start + m.Index + m.Length)
             r.Font.Superscript = True
         Next

@@ -6,10 +6,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class TorviFenEditor
     Inherits System.Windows.Forms.Form
 
-    ' 按语言分类
-
-    ' 定义拖动变量
-
 
     Private Sub ReadCurrentParagraphFromCursor()
         Try
@@ -124,7 +120,7 @@ Partial Public Class TorviFenEditor
             UpdateStatus("读取上一段失败: " & ex.Message, "Red")
         End Try
     End Sub
-    ' 新增：跳到上一段
+    ' 跳到上一段
     Private Sub MoveToPreviousParagraph()
         Try
             ' -1 moves back one paragraph.

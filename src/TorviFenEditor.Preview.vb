@@ -5,10 +5,6 @@ Imports System.Text
 Partial Public Class TorviFenEditor
     Inherits Form
 
-    ' 窗体拖动相关
-
-    '窗体缩放
-
     '关于
     Private Sub lblAbout_Click(sender As Object, e As EventArgs) Handles lblAbout.Click
         Dim str1 As String = ""

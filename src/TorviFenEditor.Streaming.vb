@@ -8,8 +8,6 @@ Imports System.Threading
 
 Partial Public Class TorviFenEditor
     Inherits Form
-    ' Task-level usage accumulation
-
     ' 发送内容到AI - 流式版本
     Private Sub SendToAI(userInput As String)
         If String.IsNullOrWhiteSpace(userInput) Then

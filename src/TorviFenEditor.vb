@@ -128,7 +128,7 @@ Partial Public Class TorviFenEditor
     Private wordRanges As List(Of Word.Range)
     Dim FirstLine As String
 
-    ' 添加全局变量记录段落完成状态
+    ' 段落完成状态
     Private CompletedSegments As Integer
     Private TotalSegments As Integer
 
@@ -192,7 +192,6 @@ Partial Public Class TorviFenEditor
     Dim TempDocPath As String
 
     ' ====================== 全局变量声明 ======================
-    ' 原有全局变量（保留）
     Dim sentenceStart As Long
     Dim sentenceEnd As Long
     Private originalClipboardContent As IDataObject
