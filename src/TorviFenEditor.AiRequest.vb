@@ -18,7 +18,7 @@ Partial Public Class TorviFenEditor
         Public InputText As String
         Public Display As RichTextBox
         Public Editor As TorviFenEditor
-        Public Processor As VoidAction
+        Public Processor As Action
 
         ''' <summary>
         ''' Sends one request and never rethrows. Each outcome (no input, reply text, HTTP error,
@@ -33,7 +33,7 @@ Partial Public Class TorviFenEditor
                     If Processor Is Nothing Then
                         ' Processor is created only when it is first needed, so a caller-supplied
                         ' Processor is used in its place.
-                        Processor = New VoidAction(AddressOf AppendNoContent)
+                        Processor = New Action(AddressOf AppendNoContent)
                     End If
                     Display.Invoke(Processor)
                     Return
@@ -124,7 +124,7 @@ Partial Public Class TorviFenEditor
                                                 appender.Content = message("content").ToString()
                                                 ' Empty content is not appended.
                                                 If Not String.IsNullOrEmpty(appender.Content) Then
-                                                    Display.Invoke(New VoidAction(AddressOf appender.AppendContent))
+                                                    Display.Invoke(New Action(AddressOf appender.AppendContent))
                                                 End If
                                             End If
                                         End If
@@ -175,7 +175,7 @@ Partial Public Class TorviFenEditor
                 If Not String.IsNullOrEmpty(errorDetail) AndAlso errorDetail <> "网络错误" Then
                     errorAppender.ErrorText = errorAppender.ErrorText & String.Format(" - 详情: {0}", errorDetail)
                 End If
-                Display.Invoke(New VoidAction(AddressOf errorAppender.AppendHttpError))
+                Display.Invoke(New Action(AddressOf errorAppender.AppendHttpError))
                 Debug.WriteLine(errorAppender.ErrorText)
             Catch ex As Exception
                 Dim exceptionAppender As New ExceptionAppender()
@@ -184,7 +184,7 @@ Partial Public Class TorviFenEditor
                 If ex.InnerException IsNot Nothing Then
                     exceptionAppender.ErrorText = exceptionAppender.ErrorText & String.Format(" - 内部错误: {0}", ex.InnerException.Message)
                 End If
-                Display.Invoke(New VoidAction(AddressOf exceptionAppender.AppendErrorMessage))
+                Display.Invoke(New Action(AddressOf exceptionAppender.AppendErrorMessage))
                 Debug.WriteLine(exceptionAppender.ErrorText)
             End Try
         End Sub
@@ -195,7 +195,7 @@ Partial Public Class TorviFenEditor
     End Class
 
     ''' <summary>
-    ''' VoidAction takes no arguments, so each appender carries its text and the AiRequest whose
+    ''' Action takes no arguments, so each appender carries its text and the AiRequest whose
     ''' Display receives it.
     ''' </summary>
     Friend NotInheritable Class ContentAppender

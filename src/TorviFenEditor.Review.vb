@@ -1,8 +1,5 @@
 Imports System.Drawing
 
-''' <summary>The argument-less delegate that AiRequest's appenders are invoked through.</summary>
-Friend Delegate Sub VoidAction()
-
 Partial Public Class TorviFenEditor
     Inherits System.Windows.Forms.Form
 
