@@ -169,7 +169,7 @@ Partial Public Class TorviFenEditor
             ' 初始化计数器
             Dim successCount As Integer = 0
             Dim commentCount As Integer = 0
-            Dim notModfiedCount As Integer = 0
+            Dim notModifiedCount As Integer = 0
             Dim LogItems As String = "" ' 日志记录
             Dim idx As Integer = 0
             Dim totalItems As Integer = GlobalVariables.edits.Count
@@ -193,7 +193,7 @@ Partial Public Class TorviFenEditor
                 ' 判断是 "改" 还是 "不改"
                 If decision.Contains("不改") Then
 
-                    notModfiedCount += 1
+                    notModifiedCount += 1
                 Else
                     ' 确定批注颜色
                     Dim commentColor As String

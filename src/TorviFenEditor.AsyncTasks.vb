@@ -39,10 +39,10 @@ Partial Public Class TorviFenEditor
         Dim startTime As DateTime = Date.Now
         Try
             Dim lastStartIndex As Integer = SegmentsList.Count - 1    ' 最后一行的索引  
-            Dim step3 As Integer = segmentsPerMinute   ' 每次处理的行数，可根据需求调整  
+            Dim batchSize As Integer = segmentsPerMinute   ' 每次处理的行数，可根据需求调整  
             ' startIndex runs 0, 3, 6, … and only the last batch can be short. With 7 segments
             ' the third batch holds index 6 alone.
-            For startIndex As Integer = 0 To lastStartIndex Step step3
+            For startIndex As Integer = 0 To lastStartIndex Step batchSize
                 currentBatch += 1
                 SegmentInputBox1.Clear()
                 SegmentInputBox2.Clear()

@@ -85,14 +85,14 @@ Partial Public Class TorviFenEditor
             ' 删掉结束标记
             rngendTag.Delete()
 
-            Dim rngstartTagaa As Object = rng.Duplicate
-            With rngstartTagaa
+            Dim startTagRange As Object = rng.Duplicate
+            With startTagRange
                 .Start = rng.Start + startPos
                 .End = .Start + startTagLength
             End With
 
             ' 删掉开始标记
-            rngstartTagaa.Delete()
+            startTagRange.Delete()
 
         Loop
 
@@ -129,22 +129,22 @@ Partial Public Class TorviFenEditor
             rngstartquotes.Shading.BackgroundPatternColor = VB.RGB(255, 220, 220)   ' 红色浅粉底纹
 
             '取出前边的需要删除的引号，直接当副本
-            Dim endquotes As Object = rng.Duplicate   '
+            Dim startQuoteRange As Object = rng.Duplicate   '
             ' Here the opening quote is deleted first, unlike the tag methods, so the closing
             ' quote must be located with endPos - 1.
-            With endquotes
+            With startQuoteRange
                 .Start = rng.Start + startPos
                 .End = .Start + 1    '引号的长度为1
             End With
-            endquotes.Delete() ' 删掉前边的引号
+            startQuoteRange.Delete() ' 删掉前边的引号
 
-            Dim newrngstartQuotes As Object = rng.Duplicate   ' 删掉后边的引号
+            Dim endQuoteRange As Object = rng.Duplicate   ' 删掉后边的引号
             ' 前边的引号已删掉，后边的引号前移了1位
-            With newrngstartQuotes
+            With endQuoteRange
                 .Start = rng.Start + endPos - 1
                 .End = .Start + 1
             End With
-            newrngstartQuotes.Delete() ' 删掉后边的引号
+            endQuoteRange.Delete() ' 删掉后边的引号
 
         Loop
 
@@ -218,12 +218,12 @@ Partial Public Class TorviFenEditor
             End With
             rngendTag.Delete()  ' 删掉结束标记
 
-            Dim rngstartTagaa As Object = rng.Duplicate
-            With rngstartTagaa
+            Dim startTagRange As Object = rng.Duplicate
+            With startTagRange
                 .Start = rng.Start + startPos
                 .End = .Start + startTagLength
             End With
-            rngstartTagaa.Delete()  ' 删掉开始标记
+            startTagRange.Delete()  ' 删掉开始标记
         Loop
     End Sub
 

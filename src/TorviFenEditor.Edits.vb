@@ -113,21 +113,21 @@ Partial Public Class TorviFenEditor
             Dim suggest As String = edit("suggest")
             Dim HLText As String = edit("HLText")
             Dim startIndex As Integer = 0
-            Dim foundIndex1 As Integer
+            Dim foundIndex As Integer
             '批量修改是逐点逐句的，单点修改的话需要查找光标处findText的位置（多个位置可能find不到）
             While startIndex < rtbReplace1.TextLength
-                foundIndex1 = rtbReplace1.Find(findText, startIndex, RichTextBoxFinds.None)
+                foundIndex = rtbReplace1.Find(findText, startIndex, RichTextBoxFinds.None)
 
                 ' 如果找到此字符串
-                If foundIndex1 <> -1 Then
+                If foundIndex <> -1 Then
                     ' 执行修改操作
                     If decision = "改" Or decision = "可改" Then '不添加接受的修改（3种情况：1.同意改 2.有理据改 3.一般改）
-                        rtbReplace1.Select(foundIndex1, findText.Length) ' 选定整个需要被替换的文本
+                        rtbReplace1.Select(foundIndex, findText.Length) ' 选定整个需要被替换的文本
                         rtbReplace1.SelectedText = replacedText ' 替换选定的文本
                         ' The replacement resets the selection, so the new span is located again
                         ' by searching for replacedText from startIndex.
-                        foundIndex1 = rtbReplace1.Find(replacedText, startIndex, RichTextBoxFinds.None) '坑：还原改的部分的起始位置
-                        rtbReplace1.Select(foundIndex1, replacedText.Length) '选择修改部分，然后改为蓝色并背景黄色
+                        foundIndex = rtbReplace1.Find(replacedText, startIndex, RichTextBoxFinds.None) '坑：还原改的部分的起始位置
+                        rtbReplace1.Select(foundIndex, replacedText.Length) '选择修改部分，然后改为蓝色并背景黄色
                         ' HighlightText scans the whole box from the start, so every occurrence of
                         ' replacedText is coloured, and it restores the selection made above.
                         HighlightText(rtbReplace1, replacedText)
@@ -137,7 +137,7 @@ Partial Public Class TorviFenEditor
                     ' 更新startIndex以避免重复替换相同的文本部分
                     ' At least one character on, so a match left as it is or a one-character
                     ' replacement is not found again at the same place.
-                    startIndex = foundIndex1 + Math.Max(replacedText.Length - 1, 1) ' 到被替换字符串 - 1
+                    startIndex = foundIndex + Math.Max(replacedText.Length - 1, 1) ' 到被替换字符串 - 1
                 Else
                     Exit While ' 如果没有找到更多匹配项，退出循环
                 End If

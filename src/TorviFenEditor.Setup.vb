@@ -381,11 +381,11 @@ Partial Public Class TorviFenEditor
             edBox.AppendText(vbCrLf & "AI回复：")
             edBox.Select(edBox.TextLength, 0) : edBox.SelectedRtf = rtbNote1.Rtf
             edBox.AppendText(vbCrLf & $"操作：{action}" & vbCrLf)
-            Dim edContent1 As String = edBox.Rtf
+            Dim edRtf As String = edBox.Rtf
 
             ' 使用剪贴板将 RTF 内容添加到 Word
             Dim dataObject As New DataObject()
-            dataObject.SetData(DataFormats.Rtf, True, edContent1)
+            dataObject.SetData(DataFormats.Rtf, True, edRtf)
             ' This overwrites whatever the user had on the clipboard. Clipboard calls need an STA
             ' thread.
             Clipboard.Clear()

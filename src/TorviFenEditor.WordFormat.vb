@@ -66,25 +66,25 @@ Partial Public Class TorviFenEditor
     End Sub
 
     Private Sub ProcessTag_FixedColor(rng As Object, startTag As String, endTag As String, fmt As String)
-        Dim rngLen As Integer = startTag.Length
+        Dim startLen As Integer = startTag.Length
         Dim endLen As Integer = endTag.Length
 
         While True
             ' The text is read again on every pass because each deletion shortens rng. Without a
             ' complete pair, the loop ends and the remaining tags stay in the text.
-            Dim rTmp As String = rng.Text
-            If rTmp = "" Then Exit While
+            Dim rangeText As String = rng.Text
+            If rangeText = "" Then Exit While
 
-            Dim stPos As Integer = rTmp.IndexOf(startTag)
+            Dim stPos As Integer = rangeText.IndexOf(startTag)
             If stPos = -1 Then Exit While
 
             ' The search starts after the start tag, so an end tag that comes before it never
             ' closes the pair.
-            Dim enPos As Integer = rTmp.IndexOf(endTag, stPos + rngLen)
+            Dim enPos As Integer = rangeText.IndexOf(endTag, stPos + startLen)
             If enPos = -1 Then Exit While
 
             Dim rFix As Object = rng.Duplicate
-            rFix.Start = rng.Start + stPos + rngLen
+            rFix.Start = rng.Start + stPos + startLen
             rFix.End = rng.Start + enPos
 
             With rFix.Font
@@ -106,38 +106,38 @@ Partial Public Class TorviFenEditor
 
             rFix.Shading.BackgroundPatternColor = RGB(220, 240, 255)
 
-            Dim rDel1 As Object = rng.Duplicate
-            rDel1.Start = rng.Start + enPos
-            rDel1.End = rDel1.Start + endLen
-            rDel1.Delete()
+            Dim endTagRange As Object = rng.Duplicate
+            endTagRange.Start = rng.Start + enPos
+            endTagRange.End = endTagRange.Start + endLen
+            endTagRange.Delete()
 
             ' The end tag is deleted before the start tag so that stPos still points at the start
-            ' tag. Deleting the start tag first would shift the end tag left by rngLen.
-            Dim rDel2 As Object = rng.Duplicate
-            rDel2.Start = rng.Start + stPos
-            rDel2.End = rDel2.Start + rngLen
-            rDel2.Delete()
+            ' tag. Deleting the start tag first would shift the end tag left by startLen.
+            Dim startTagRange As Object = rng.Duplicate
+            startTagRange.Start = rng.Start + stPos
+            startTagRange.End = startTagRange.Start + startLen
+            startTagRange.Delete()
         End While
     End Sub
 
     Private Sub ProcessHighlight_Dynamic(rng As Object, mode As String)
         Dim startTag As String = "『"
         Dim endTag As String = "』"
-        Dim rngLen As Integer = startTag.Length
+        Dim startLen As Integer = startTag.Length
         Dim endLen As Integer = endTag.Length
 
         While True
-            Dim rTmp As String = rng.Text
-            If rTmp = "" Then Exit While
+            Dim rangeText As String = rng.Text
+            If rangeText = "" Then Exit While
 
-            Dim st = rTmp.IndexOf(startTag)
+            Dim st = rangeText.IndexOf(startTag)
             If st = -1 Then Exit While
 
-            Dim en = rTmp.IndexOf(endTag, st + rngLen)
+            Dim en = rangeText.IndexOf(endTag, st + startLen)
             If en = -1 Then Exit While
 
             Dim rFix As Object = rng.Duplicate
-            rFix.Start = rng.Start + st + rngLen
+            rFix.Start = rng.Start + st + startLen
             rFix.End = rng.Start + en
 
             Dim fontColor As Integer, bgColor As Integer
@@ -158,15 +158,15 @@ Partial Public Class TorviFenEditor
             rFix.Font.Shading.BackgroundPatternColor = bgColor
             rFix.Font.Shading.Texture = 1
 
-            Dim rDel1 = rng.Duplicate
-            rDel1.Start = rng.Start + en
-            rDel1.End = rDel1.Start + endLen
-            rDel1.Delete()
+            Dim endTagRange = rng.Duplicate
+            endTagRange.Start = rng.Start + en
+            endTagRange.End = endTagRange.Start + endLen
+            endTagRange.Delete()
 
-            Dim rDel2 = rng.Duplicate
-            rDel2.Start = rng.Start + st
-            rDel2.End = rDel2.Start + rngLen
-            rDel2.Delete()
+            Dim startTagRange = rng.Duplicate
+            startTagRange.Start = rng.Start + st
+            startTagRange.End = startTagRange.Start + startLen
+            startTagRange.Delete()
         End While
     End Sub
 
