@@ -466,7 +466,7 @@ Partial Public Class TorviFenEditor
             If sentenceEnd - sentenceStart <= 1 Then
                 ' 如果当前段落范围无效，移动光标到下一段并重新获取段落
                 currentSelection.Move(wdParagraph, 1)
-                ' Collapsing to the start, so the retry reads the paragraph the cursor
+                ' The selection collapses to its start, so the retry reads the paragraph the cursor
                 ' just moved into.
                 currentSelection.Collapse(wdCollapseStart)
                 SelectCurrentParagraph() ' 递归调用自身来获取新的段落范围

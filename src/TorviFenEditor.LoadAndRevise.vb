@@ -77,7 +77,7 @@ Partial Public Class TorviFenEditor
                     ' 出错时忽略
                 End Try
 
-                ' Collapsing to the end of the hit, so the next Execute searches after it instead
+                ' The range collapses to the end of the hit, so the next Execute searches after it instead
                 ' of finding the same text again.
                 keywordRange.Collapse(wdCollapseEnd)
                 keywordRange.Find.Execute()

@@ -305,7 +305,6 @@ Partial Public Class TorviFenEditor
                 ' offset 5 and sentenceEnd 30.
                 offset = rtbReplace1.Text.Length - (sentenceEnd - sentenceStart)
                 sentenceEnd = sentenceStart + rtbReplace1.Text.Length
-                ' Collapsing to the end of the pasted range.
                 currentSelection.Collapse(wdCollapseEnd)
 
                 ' 确保 Selection 使用更新后的 sentenceEnd 值

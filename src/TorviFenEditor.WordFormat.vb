@@ -40,7 +40,7 @@ Partial Public Class TorviFenEditor
             Dim take As Integer = Math.Min(220, replText.Length - pos)
             Dim piece As String = replText.Substring(pos, take)
             mark.InsertAfter(piece)
-            ' Collapsing to the end moves mark to its end, so the next piece follows the previous one.
+            ' mark collapses to its end, so the next piece follows the previous one.
             mark.Collapse(wdCollapseEnd)
             pos += take
         End While
